@@ -71,9 +71,9 @@ Public Class DialogRestoreIniFile
                     ' Index 0 cannot match because GetFiles returns full paths with the folder in
                     ' front.
                     If intIndex > 0 And strFile.EndsWith(".ini") Then
-                        ' 11 is the length of "SOLRITRA Packet_". A shorter name makes Substring throw,
+                        ' 16 is the length of "SOLRITRA Packet_". A shorter name makes Substring throw,
                         ' and the empty Catch ends the scan with the dates found so far.
-                        strTemp = strFile.Substring(intIndex + 11, 14)  'Get the strTemp date string "SOLRITRA Packet_yyyyMMddHHmmss.ini"
+                        strTemp = strFile.Substring(intIndex + 16, 14)  'Get the strTemp date string "SOLRITRA Packet_yyyyMMddHHmmss.ini"
                         ' The backslashes make "-" and ":" literal rather than culture separators.
                         strTemp = Format(ParseNetworkDate(strTemp, #1/1/1990#, ""), "yyyy\-MM\-dd HH\:mm\:ss")
                         If Not dicDates.ContainsKey(strTemp) Then dicDates.Add(strTemp, strFile)

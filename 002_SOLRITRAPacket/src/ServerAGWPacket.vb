@@ -258,7 +258,7 @@ Public Class ServerAGWPacket
         End Try
     End Sub
 
-    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer)
+    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer) Implements ITNCDriver.DisconnectPacketLink
         Dim bytHdr(intAGWHeaderLength - 1) As Byte
 
         ' The 'd' frame joins the link's queue behind any data frames, so the server's last output

@@ -426,7 +426,7 @@ Public Class ServerKantronics
     ''' behind any data already waiting for that call, so ProcessOutboundQueue writes it after that
     ''' data. Nothing is sent when the id is not registered.
     ''' </summary>
-    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer)
+    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer) Implements ITNCDriver.DisconnectPacketLink
 
         Dim strStream As String = ""
         Dim intPort As Integer
@@ -1470,7 +1470,7 @@ Public Class ServerKantronics
     ''' Looks up the call by port and stream and asks its server connection to end the session; an
     ''' unknown pair does nothing.
     ''' </summary>
-    Public Sub SysopDisconnect(ByVal intPort As Integer, ByVal strStream As String)
+    Public Sub SysopDisconnect(ByVal intPort As Integer, ByVal strStream As String) Implements ITNCDriver.SysopDisconnect
 
         Dim intConnectionId As Integer = GetConnectionId(intPort, strStream)
         Dim objConnectedCall As ConnectedCall

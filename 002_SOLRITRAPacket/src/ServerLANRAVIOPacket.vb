@@ -275,7 +275,7 @@ Public Class ServerLANRAVIOPacket
     ''' The empty-string marker goes behind any data already queued, so ProcessOutboundQueue sends
     ''' that data first and disconnects only on reaching the marker.
     ''' </summary>
-    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer)
+    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer) Implements ITNCDriver.DisconnectPacketLink
 
         Dim objConnectedCall As ConnectedCall
 

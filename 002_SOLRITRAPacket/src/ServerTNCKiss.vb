@@ -346,7 +346,7 @@ Public Class ServerTNCKiss
         End SyncLock
     End Sub
 
-    Public Sub SysopDisconnect(ByVal intPort As Integer, strStream As String)
+    Public Sub SysopDisconnect(ByVal intPort As Integer, strStream As String) Implements ITNCDriver.SysopDisconnect
         ' The stream letter maps to an offset ("A" = 0, "C" = 2). Port 1 with stream "C" gives
         ' 1*10 + 2 = 12, and i = 12 - 10 = 2, the zero-based slot. 12 is also that slot's
         ' ConnectionID, so intPort is treated as one-based here.
@@ -383,6 +383,10 @@ Public Class ServerTNCKiss
                 objConnect(i).tncConnection.DisconnectNoWait()
             End If
         End If
+    End Sub
+
+    Private Sub DisconnectPacketLink(ByVal intConnectionId As Integer) Implements ITNCDriver.DisconnectPacketLink
+        objConnect(intConnectionId - intMaxUsers).tncConnection.DisconnectNoWait()
     End Sub
 
     Private Function InitializeKISSDriver() As Boolean

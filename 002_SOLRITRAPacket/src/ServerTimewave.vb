@@ -1214,7 +1214,7 @@ Public Class ServerTimewave
 
     End Sub
 
-    Public Sub ProcessWindowsMessage(ByRef m As System.Windows.Forms.Message)
+    Public Sub ProcessWindowsMessage(ByRef m As System.Windows.Forms.Message) Implements ITNCDriver.ProcessWindowsMessage
 
     End Sub
 

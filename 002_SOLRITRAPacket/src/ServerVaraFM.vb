@@ -814,7 +814,7 @@ Public Class ServerVaraFM
     ''' Sends DISCONNECT now and sets a 5 s deadline. At that deadline OnPoll repeats the command
     ''' unless the modem has confirmed with DISCONNECTED first.
     ''' </summary>
-    Private Sub DisconnectPacketLink(intConnectionId As Integer)
+    Private Sub DisconnectPacketLink(intConnectionId As Integer) Implements ITNCDriver.DisconnectPacketLink
         TNCCommandToSend("DISCONNECT")
         dttDisconnect = Now.AddSeconds(5)
     End Sub

@@ -13,6 +13,10 @@ namespace QuavaZo {
     [ComImport]
     [TypeLibType(TypeLibTypeFlags.FCanCreate | TypeLibTypeFlags.FControl)]
     public class LANRAVIOCtrlClass : _DBPQCtrl, LANRAVIOCtrl, _DBPQCtrlEvents_Event {
+        public virtual extern event _DBPQCtrlEvents_DataAvailEventHandler DataAvail;
+        public virtual extern event _DBPQCtrlEvents_MonDataAvailEventHandler MonDataAvail;
+        public virtual extern event _DBPQCtrlEvents_ConnectedEventHandler Connected;
+        public virtual extern event _DBPQCtrlEvents_DisconnectedEventHandler Disconnected;
         /// <summary>
         /// None of these methods has a managed body. The runtime forwards each call to the control
         /// through its interface.
