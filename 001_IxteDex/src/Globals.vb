@@ -17,7 +17,7 @@ Module Globals
     ''' The INI file sits beside the executable, and Main_Load reads every setting below from it
     ''' once at startup.
     ''' </summary>
-    Public objINIFile As New clsINIFile(Application.StartupPath + "\Config.ini")
+    Public objINIFile As New INIFile(Application.StartupPath + "\Config.ini")
 
 	'Properties
 	Public intBaudRate As Integer

@@ -66,6 +66,7 @@ Public Class Main
         If Not My.Computer.FileSystem.DirectoryExists(Application.StartupPath & "\Logs") Then
             My.Computer.FileSystem.CreateDirectory(Application.StartupPath & "\Logs")
         End If
+        strLog = Application.StartupPath & "\Logs\Terminal.log"
 
         ' The reset menus stay disabled until mnuConnect_Click opens the port.
         mnuClearHost.Enabled = False
@@ -163,6 +164,7 @@ Public Class Main
         If dlgSetup.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Application.Restart()
         End If
+        dlgSetup = Nothing
 
     End Sub
 

@@ -59,6 +59,7 @@ Public Module Globals
     Public blnEnableLogging As Boolean = True
     Public blnForceInternetTest As Boolean = True
     Public blnShuttingDown As Boolean = False
+    Public blnUserInteractive As Boolean = Environment.UserInteractive OrElse Environment.GetEnvironmentVariable("DISPLAY") <> "" 'Mono reports no interactive session, so there a display counts as one
     Public blnDebugWinlinkInterop As Boolean = False
     Public thrUpdate As Thread = Nothing
     Public blnAbortAU As Boolean

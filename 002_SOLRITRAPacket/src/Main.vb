@@ -1442,7 +1442,7 @@ Public Class Main
     ''' returns True so the caller can return at once.
     ''' </summary>
     Private Function HaltNonInteractiveStartup(strReason As String) As Boolean
-        If Environment.UserInteractive Then
+        If blnUserInteractive Then
             Return False
         End If
 
@@ -1507,7 +1507,7 @@ Public Class Main
         ' to the log.
         If intTNCProcessId <= 0 Then
             queTNCEvents.Enqueue("R*** Failure to start " & strKISSmodem)
-            If Environment.UserInteractive Then
+            If blnUserInteractive Then
                 MsgBox("Failure to start " & strKISSmodem, MsgBoxStyle.Critical, "Virtual TNC Failure")
             Else
                 WriteException("Failure to start " & strKISSmodem & " while SOLRITRA Packet is running in a non-interactive user session.", True)
@@ -1609,7 +1609,7 @@ Public Class Main
                 Dim strError As String = "SOLRITRA Packet has been started " & strStartupCount.ToString & " times.  It appears to be in a restart loop.  Startup is halted."
                 WriteException(strError, True)
                 WriteTNCEvents("*** " & strError)
-                If Not Environment.UserInteractive Then
+                If Not blnUserInteractive Then
                     blnRestartLoop = True
                 ElseIf InvokeRequired Then
                     ' ShowLoopingMessage is marshalled onto the UI thread when this is called from

@@ -67,7 +67,7 @@ Namespace My
 
             ' The dialog is skipped when no user session can dismiss it, so a non-interactive run
             ' is not left blocked before End.
-            If Environment.UserInteractive Then
+            If blnUserInteractive Then
                 MsgBox(strMsg, MsgBoxStyle.Critical)
             End If
             End
