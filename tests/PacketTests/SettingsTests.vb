@@ -21,16 +21,18 @@ Public Class SettingsTests
         Assert.True(objReloaded.GetBoolean("Main", "Inhibit Autoupdate", False))
         Assert.Equal("default", objReloaded.GetString("Main", "Gone", "default"))
 
-        ' At most one backup an hour, and the restore dialog lists it under the time it was made.
+        ' At most one backup an hour, and the restore dialog lists each under the time it was made.
+        Directory.CreateDirectory(Path.Combine(strFolder, "iniBackup"))
+        File.WriteAllText(Path.Combine(strFolder, "iniBackup", "SOLRITRA Packet_20261201083000.ini"), "")
         objINIFile.CheckBackupIni()
         objINIFile.CheckBackupIni()
         Dim strBackups() As String = Directory.GetFiles(Path.Combine(strFolder, "iniBackup"))
-        Assert.Single(strBackups)
+        Assert.Equal(2, strBackups.Length)
         strExecutionDirectory = strFolder & "\"
         Using dlgRestore As New DialogRestoreIniFile
             dlgRestore.Show()
-            Dim strStamp As String = Path.GetFileNameWithoutExtension(strBackups(0)).Substring(16)
-            Assert.Equal(Date.ParseExact(strStamp, "yyyyMMddHHmmss", Nothing).ToString("yyyy-MM-dd HH:mm:ss"), dlgRestore.cmbRestoreIni.Text)
+            Assert.Equal(2, dlgRestore.cmbRestoreIni.Items.Count)
+            Assert.Equal("2026-12-01 08:30:00", dlgRestore.cmbRestoreIni.Items(1))
         End Using
     End Sub
 
