@@ -1198,9 +1198,9 @@ Public Module Globals
         If accountstatus = Enumerations.AccountValidationCodes.FirstTimeUserCanSelectPassword Or
             accountstatus = Enumerations.AccountValidationCodes.FirstTimeUserMustSelectPassword Or
             accountstatus = Enumerations.AccountValidationCodes.InvalidCall Then
-            Return True                  'This callsign isn't registered. None is a valid password so anyone can register with this account.
+            Return False                 'This callsign isn't registered. None is a valid password so anyone can register with this account.
         Else
-            Return False
+            Return True
         End If
     End Function
 

@@ -61,7 +61,7 @@ Public Class VaraFMStation
                 Print("*** " & strCommand)
             Case "ABORT", "DISCONNECT"
                 ' No OK for these; the link ends as the station's would.
-                Print("*** gateway disconnects " & strStationCall)
+                If strStationCall <> "" Then Print("*** gateway disconnects " & strStationCall)
                 Disconnect()
             Case Else
                 If strWord = "MYCALL" Then strMyCall = strCommand.Substring(6).Trim
