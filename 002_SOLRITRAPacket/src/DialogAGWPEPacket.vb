@@ -248,10 +248,10 @@ Public Class DialogAGWPEPacket
         ' The channel registration is withdrawn before the port record is rewritten and added
         ' again afterwards, so the network copy carries the new values; a failed re-registration
         ' only warns, and the local save stands.
-        Globals.RemoveSOLRITRAChannelOnWLWMaster(CInt(nudTNCPort.Maximum - 1))
+        Globals.RemoveSOLRITRAChannelOnWLWMaster(CInt(nudTNCPort.Value - 1))
 
         UpdatePortParameters() ' Port Parameters are stored within arrays tied to a particular port
-        If Not Globals.AddSOLRITRAChannelOnWLWMaster(CInt(nudTNCPort.Maximum - 1)) Then
+        If Not Globals.AddSOLRITRAChannelOnWLWMaster(CInt(nudTNCPort.Value - 1)) Then
             MsgBox("Unable to update channel data on the Winlink Web database." & vbCr & vbCr & "Any changes will take effect locally but you should update this channel again" & vbCr & "when Internet and the Winlink Web server are available.", MsgBoxStyle.Information, "Database Update Failed")
         End If
 

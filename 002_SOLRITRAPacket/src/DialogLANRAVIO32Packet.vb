@@ -119,10 +119,10 @@ Public Class DialogLANRAVIO32Packet
         btnUpdate.Enabled = False
         btnClose.Enabled = False
         '-- Update to database and registry
-        Globals.RemoveSOLRITRAChannelOnWLWMaster(nudTNCPort.Maximum - 1)
+        Globals.RemoveSOLRITRAChannelOnWLWMaster(nudTNCPort.Value - 1)
         UpdateTNCParameters()
         UpdatePortParameters()
-        If Not Globals.AddSOLRITRAChannelOnWLWMaster(nudTNCPort.Maximum - 1) Then
+        If Not Globals.AddSOLRITRAChannelOnWLWMaster(nudTNCPort.Value - 1) Then
             MsgBox("Unable to update channel data on the Winlink Web database." & vbCr & vbCr _
                 & "Any changes will take effect locally but you should update this channel again" & vbCr _
                 & "when Internet and the Winlink Web server are available.",

@@ -795,7 +795,8 @@ Public Class Main
     ''' </summary>
     Private Sub RemoveDataGridRow(ByVal strPort As String, ByVal strStream As String)
 
-        For Each objRow As DataGridViewRow In grdConnections.Rows
+        ' A copy of the rows is walked: Mono's row enumerator fails once a row is removed.
+        For Each objRow As DataGridViewRow In grdConnections.Rows.Cast(Of DataGridViewRow).ToList
             If CType(objRow.Cells(0).Value, String) = strPort And CType(objRow.Cells(1).Value, String) = strStream Then
                 grdConnections.Rows.Remove(objRow)
             End If
