@@ -410,6 +410,10 @@ Public Class Main
 
         objINIFile.Flush()
 
+        ' Mono's Application.Exit raises FormClosing but not FormClosed, so on a restart the
+        ' closing work is done from here.
+        If e.CloseReason = CloseReason.ApplicationExitCall AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then Main_FormClosed(sender, New FormClosedEventArgs(e.CloseReason))
+
     End Sub
 
     Private Sub mnuDisconnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDisconnect.Click
