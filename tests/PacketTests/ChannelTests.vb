@@ -14,7 +14,7 @@ Public Class ChannelTests
     Private strOldDataFile As String = Environment.GetEnvironmentVariable("WINLINK_STANDIN_DATA")
     Private objCMS As New CMSStandIn
     Private objStation As RadioStation
-    Private intRadioPort As Integer = FreePort()
+    Friend intRadioPort As Integer = FreePort()
 
     ' A CMS stand-in on a free port that knows the gateway N0GW, found through the interop's data
     ' file, and a fresh settings file with the site's callsign and password.
@@ -46,7 +46,7 @@ Public Class ChannelTests
     End Sub
 
     ' A free port in 2000-32000 (the VARA FM setting's range) whose next port is free too.
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim objRandom As New Random
         Do
             Dim intPort As Integer = objRandom.Next(20000, 31000)
@@ -63,7 +63,7 @@ Public Class ChannelTests
         Loop
     End Function
 
-    Private Shared Function WaitUntil(objTest As Func(Of Boolean), intTimeoutMs As Integer) As Boolean
+    Friend Shared Function WaitUntil(objTest As Func(Of Boolean), intTimeoutMs As Integer) As Boolean
         Dim dttEnd As Date = Now.AddMilliseconds(intTimeoutMs)
         Do Until objTest()
             If Now > dttEnd Then Return False
@@ -78,7 +78,7 @@ Public Class ChannelTests
     End Function
 
     ' The settings loaded the way Main loads them at start.
-    Private Sub LoadSettings()
+    Friend Sub LoadSettings()
         objSOLRITRAPacketProperties.GetSiteProperties(stcSiteProperties)
         blnEnableVaraFM = objINIFile.GetBoolean("Vara FM TNC", "Enable Vara FM", False)
         strVaraProgramFile = objINIFile.GetString("Vara FM TNC", "Vara Program File", "C:\Vara FM\VARAFM.exe")
@@ -96,7 +96,7 @@ Public Class ChannelTests
         blnSomePortsEnabled = True
     End Sub
 
-    Private Sub WriteAgwpeSettings()
+    Friend Sub WriteAgwpeSettings()
         objINIFile.WriteString("TNC Properties", "TNC Type", "AGWPE")
         objINIFile.WriteString("TNC Properties", "AGW IP Address", "127.0.0.1")
         objINIFile.WriteInteger("TNC Properties", "AGW IP Port", intRadioPort)
