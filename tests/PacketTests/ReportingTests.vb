@@ -50,13 +50,12 @@ Public Class ReportingTests
         StartMQTTThread()
 
         PostVersionRecord("K1RPT")
-        Dim strStart As String = WaitForLine(Function(s) s.StartsWith("winlink/programs/version ") AndAlso s.Contains("""OtherInformation"":""*NNN"""))
-        Assert.Contains("""Callsign"":""K1RPT""", strStart)
+        ' Reports of earlier tests may still be queued, so the one for this callsign is looked for.
+        Dim strStart As String = WaitForLine(Function(s) s.StartsWith("winlink/programs/version ") AndAlso s.Contains("""OtherInformation"":""*NNN""") AndAlso s.Contains("""Callsign"":""K1RPT"""))
         Assert.Contains("""Gridsquare"":""FN31pr""", strStart)
 
         PostVersionRecord("K1RPT", True)
-        Dim strExit As String = WaitForLine(Function(s) s.StartsWith("winlink/programs/version ") AndAlso s.Contains("""OtherInformation"":""*C"""))
-        Assert.Contains("""Callsign"":""K1RPT""", strExit)
+        Assert.NotNull(WaitForLine(Function(s) s.StartsWith("winlink/programs/version ") AndAlso s.Contains("""OtherInformation"":""*C""") AndAlso s.Contains("""Callsign"":""K1RPT""")))
     End Sub
 
     ' A report queued while the broker is down is kept and published once the broker is up.
