@@ -1,0 +1,50 @@
+Imports System.Windows.Forms
+Imports SOLRITRA_Packet
+
+Public Class FormsTests
+
+    ' The program's first start, with no callsign in the settings, asks for Site Properties, and
+    ' closes when they are cancelled.
+    <Fact>
+    Public Sub FirstStartWithNoCallsignAsksForSiteProperties()
+        Dim strFolder As String = Path.Combine(Path.GetTempPath(), "solritra-first-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(strFolder)
+        objINIFile = New INIFile(Path.Combine(strFolder, "SOLRITRA Packet.ini"))
+        Dim blnHadLogs As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Logs"))
+        Dim blnHadData As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Data"))
+
+        Dim thrUI As New Thread(Sub() Application.Run(New Main))
+        thrUI.SetApartmentState(ApartmentState.STA)
+        thrUI.IsBackground = True
+        thrUI.Start()
+        Try
+            Dim dlgSite As Form = Nothing
+            Dim dttEnd As Date = Now.AddSeconds(30)
+            Do While dlgSite Is Nothing And Now < dttEnd
+                Thread.Sleep(200)
+                dlgSite = Application.OpenForms.OfType(Of DialogSiteProperties).FirstOrDefault
+            Loop
+            Assert.NotNull(dlgSite)
+            dlgSite.Invoke(Sub() dlgSite.Close())
+            Assert.True(thrUI.Join(30000))
+        Finally
+            objMain = Nothing
+            If Not blnHadLogs Then Directory.Delete(Path.Combine(Application.StartupPath, "Logs"), True)
+            If Not blnHadData Then Directory.Delete(Path.Combine(Application.StartupPath, "Data"), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheProgramAndItsVersionAndCloses()
+        strProductName = "SOLRITRA Packet"
+        strProductVersion = "1.2.3.4"
+        Using dlgAbout As New DialogAbout
+            dlgAbout.Show()
+            Assert.Contains("1.2.3.4", dlgAbout.lblVersion.Text)
+            Assert.Equal("SOLRITRA Packet", dlgAbout.lblProductName.Text)
+            dlgAbout.btnOK.PerformClick()
+            Assert.False(dlgAbout.Visible)
+        End Using
+    End Sub
+
+End Class
