@@ -18,7 +18,7 @@ Public Class InteropTests
         strFolder = Path.Combine(Path.GetTempPath(), "solritra-cms-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(strFolder)
         Environment.SetEnvironmentVariable("WINLINK_STANDIN_DATA", Path.Combine(strFolder, "WinlinkStandIn.xml"))
-        intTlsPort = FreePort()
+        intTlsPort = ChannelTests.FreePort()
         Dim objDoc As XDocument = WinlinkInterop.ServiceData.Load()
         objDoc.Root.Element("Settings").SetAttributeValue("CMSPort", intTlsPort)
         objDoc.Root.Add(New XElement("Account", New XAttribute("Callsign", "W1GW"), New XAttribute("Password", "Secret1")),
@@ -130,13 +130,5 @@ Public Class InteropTests
         Loop
         Throw New TimeoutException("Not seen in 15 s; received: " & sbReceived.ToString)
     End Sub
-
-    Private Function FreePort() As Integer
-        Dim objListener As New TcpListener(IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
 
 End Class

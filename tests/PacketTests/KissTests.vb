@@ -13,14 +13,14 @@ Public Class KissTests
     Private strOldDataFile As String = Environment.GetEnvironmentVariable("WINLINK_STANDIN_DATA")
     Private objCMS As New CMSStandIn
     Private objStation As New KissStation
-    Private intKissPort As Integer = FreePort()
+    Private intKissPort As Integer = ChannelTests.FreePort()
 
     ' A CMS stand-in on a free port that knows the gateway N0GW, and a fresh settings file for a
     ' KISS TNC over TCP with one channel, N0GW-10, that beacons through a relay.
     Public Sub New()
         Directory.CreateDirectory(strDirectory)
         strLogDirectory = strDirectory & Path.DirectorySeparatorChar
-        Dim intCMSPort As Integer = FreePort()
+        Dim intCMSPort As Integer = ChannelTests.FreePort()
         Dim strDataFile As String = Path.Combine(strDirectory, "WinlinkStandIn.xml")
         File.WriteAllText(strDataFile, "<WinlinkStandIn><Settings CMSName=""CMS stand-in"" CMSHost=""127.0.0.1"" CMSPort=""" & intCMSPort &
                           """ TestCMSHost=""127.0.0.1"" TestCMSPort=""" & intCMSPort & """ />" &
@@ -56,23 +56,6 @@ Public Class KissTests
         Try : Directory.Delete(strDirectory, True) : Catch : End Try
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim objListener As New TcpListener(IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
-
-    Private Shared Function WaitUntil(objTest As Func(Of Boolean), intTimeoutMs As Integer) As Boolean
-        Dim dttEnd As Date = Now.AddMilliseconds(intTimeoutMs)
-        Do Until objTest()
-            If Now > dttEnd Then Return False
-            Thread.Sleep(50)
-        Loop
-        Return True
-    End Function
-
     Private Shared Function TNCEventsHave(strText As String) As Boolean
         Return queTNCEvents.ToArray().Any(Function(o) CStr(o).Contains(strText))
     End Function
@@ -100,7 +83,7 @@ Public Class KissTests
             Assert.True(objStation.WaitFor("*** CONNECTED to N0GW-10", 5000), objStation.Output)
             Assert.True(objStation.WaitFor("Welcome to the N0GW gateway", 5000), objStation.Output)
             Assert.True(objStation.WaitFor("*** W1ABC connected to the CMS stand-in through N0GW", 20000), objStation.Output)
-            Assert.True(WaitUntil(Function() queMainDisplay.ToArray().OfType(Of DisplayData).Any(Function(d) d.ConnectionID = 10 And d.Callsign = "W1ABC"), 5000))
+            Assert.True(ChannelTests.WaitUntil(Function() queMainDisplay.ToArray().OfType(Of DisplayData).Any(Function(d) d.ConnectionID = 10 And d.Callsign = "W1ABC"), 5000))
 
             ' Longer than MAXFRAMESIZE both ways, so it goes in several I frames.
             Dim strText As String = "Hello CMS, this line is longer than one KISS frame of 32 bytes"
@@ -109,7 +92,7 @@ Public Class KissTests
 
             objStation.Disconnect()
             Assert.True(objStation.WaitFor("*** DISCONNECTED", 5000), objStation.Output)
-            Assert.True(WaitUntil(Function() TNCEventsHave("P[10] DISCONNECTED"), 5000))
+            Assert.True(ChannelTests.WaitUntil(Function() TNCEventsHave("P[10] DISCONNECTED"), 5000))
         Finally
             objPrimaryThread.Close()
         End Try

@@ -20,7 +20,7 @@ Public Class ReportingTests
     Private strOldDataFile As String = Environment.GetEnvironmentVariable("WINLINK_STANDIN_DATA")
 
     Public Sub New()
-        intMQTTPort = FreePort()
+        intMQTTPort = ChannelTests.FreePort()
         Environment.SetEnvironmentVariable("SOLRITRA_MQTT_PORT", intMQTTPort.ToString)
         stcSiteProperties.BaseCall = "K1RPT"
         stcSiteProperties.GridSquare = "FN31pr"
@@ -147,7 +147,7 @@ Public Class ReportingTests
     ' Starts the reporting thread as the main form does, with the CMS stand-in up: the thread
     ' reports only while the interop finds the CMS ("the Internet") reachable.
     Private Sub StartMQTTThread()
-        Dim intCMSPort As Integer = FreePort()
+        Dim intCMSPort As Integer = ChannelTests.FreePort()
         Dim strDataFile As String = Path.Combine(strLogDirectory, "WinlinkStandIn.xml")
         File.WriteAllText(strDataFile, "<WinlinkStandIn><Settings CMSName=""CMS stand-in"" CMSHost=""127.0.0.1"" CMSPort=""" & intCMSPort &
                           """ TestCMSHost=""127.0.0.1"" TestCMSPort=""" & intCMSPort & """ /></WinlinkStandIn>")
@@ -171,14 +171,6 @@ Public Class ReportingTests
             End If
         Loop
         Throw New TimeoutException("No matching line within " & intSeconds & " s")
-    End Function
-
-    Private Function FreePort() As Integer
-        Dim objListener As New TcpListener(IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
     End Function
 
 End Class
