@@ -3,8 +3,8 @@ Imports SOLRITRA_Packet
 
 Public Class FormsTests
 
-    ' The program's first start, with no callsign in the settings, asks for Site Properties, and
-    ' closes when they are cancelled.
+    ' The program's first start, with no callsign in the settings, unpacks a support file found
+    ' beside it, asks for Site Properties, and closes when they are cancelled.
     <Fact>
     Public Sub FirstStartWithNoCallsignAsksForSiteProperties()
         Dim strFolder As String = Path.Combine(Path.GetTempPath(), "solritra-first-" & Guid.NewGuid.ToString("N"))
@@ -12,6 +12,11 @@ Public Class FormsTests
         objINIFile = New INIFile(Path.Combine(strFolder, "SOLRITRA Packet.ini"))
         Dim blnHadLogs As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Logs"))
         Dim blnHadData As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Data"))
+        Dim strSupport As String = Path.Combine(Application.StartupPath, "SOLRITRA Packet Support.zip")
+        Using objZip As New Ionic.Zip.ZipFile
+            objZip.AddEntry("Data/SupportTest.aps", "; from the support file")
+            objZip.Save(strSupport)
+        End Using
 
         Dim thrUI As New Thread(Sub() Application.Run(New Main))
         thrUI.SetApartmentState(ApartmentState.STA)
@@ -25,10 +30,13 @@ Public Class FormsTests
                 dlgSite = Application.OpenForms.OfType(Of DialogSiteProperties).FirstOrDefault
             Loop
             Assert.NotNull(dlgSite)
+            Assert.True(File.Exists(Path.Combine(Application.StartupPath, "Data", "SupportTest.aps")))
             dlgSite.Invoke(Sub() dlgSite.Close())
             Assert.True(thrUI.Join(30000))
         Finally
             objMain = Nothing
+            File.Delete(strSupport)
+            File.Delete(Path.Combine(Application.StartupPath, "Data", "SupportTest.aps"))
             If Not blnHadLogs Then Directory.Delete(Path.Combine(Application.StartupPath, "Logs"), True)
             If Not blnHadData Then Directory.Delete(Path.Combine(Application.StartupPath, "Data"), True)
         End Try
