@@ -24,6 +24,7 @@ Public Class ServerStartTests
         stcPortProperties(0).Callsign = "W1AW-10"
         blnSomePortsEnabled = True
         blnEnableVaraFM = False
+        queTNCEvents.Clear()
 
         Dim objPrimaryThread As New PrimaryThread
         Try
@@ -36,6 +37,8 @@ Public Class ServerStartTests
                 Thread.Sleep(50)
             Loop
             Assert.Equal(strServer, strType)
+            ' The start ends with the server's Initialize, so no start is left running for later tests.
+            Assert.True(ChannelTests.WaitUntil(Function() queTNCEvents.ToArray().Any(Function(o) CStr(o).Contains(strTNCType & " initialization")), 60000))
         Finally
             objPrimaryThread.Close()
         End Try
