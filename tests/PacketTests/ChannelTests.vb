@@ -204,7 +204,7 @@ Public Class ChannelTests
         LoadSettings()
         Dim objPrimaryThread As New PrimaryThread
         Try
-            Assert.True(WaitUntil(Function() queTNCEvents.ToArray().Any(Function(o) CStr(o).Contains("KPC3+ initialization successful")), 90000), objStation.Output & String.Join("|", queTNCEvents.ToArray()))
+            Assert.True(WaitUntil(Function() queTNCEvents.ToArray().Any(Function(o) CStr(o).Contains("KPC3+ initialization successful")), 30000))
             ' The .aps lines were replayed, except those the code skips (INT..., CONOK).
             Assert.Contains("*** MAXFRAME 4", objStation.Output)
             Assert.DoesNotContain("INTFACE TERMINAL", objStation.Output)

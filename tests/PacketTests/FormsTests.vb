@@ -34,7 +34,9 @@ Public Class FormsTests
             dlgSite.Invoke(Sub() dlgSite.Close())
             Assert.True(thrUI.Join(30000))
         Finally
+            ' The program's exit leaves these for the next run of the process; later tests start afresh.
             objMain = Nothing
+            blnShuttingDown = False
             File.Delete(strSupport)
             File.Delete(Path.Combine(Application.StartupPath, "Data", "SupportTest.aps"))
             If Not blnHadLogs Then Directory.Delete(Path.Combine(Application.StartupPath, "Logs"), True)
