@@ -67,7 +67,7 @@ Namespace nsoftware.IPWorks
             Catch ex As Exception
                 objC.Close()
                 Dim intCode As Integer = If(TypeOf ex Is SocketException, CType(ex, SocketException).ErrorCode, 1)
-                RaiseEvent OnConnected(Me, New IpportConnectedEventArgs(intCode, ex.Message))
+                RaiseEvent OnConnected(Me, New IpportConnectedEventArgs(intCode))
                 Throw
             End Try
             objC.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, KeepAlive)
@@ -82,7 +82,7 @@ Namespace nsoftware.IPWorks
             Dim objC As TcpClient = Interlocked.Exchange(objClient, Nothing)
             If objC Is Nothing Then Return
             objC.Close()
-            RaiseEvent OnDisconnected(Me, New IpportDisconnectedEventArgs(0, "Disconnected"))
+            RaiseEvent OnDisconnected(Me, New IpportDisconnectedEventArgs())
         End Sub
 
         Public WriteOnly Property DataToSendB As Byte()
@@ -108,10 +108,9 @@ Namespace nsoftware.IPWorks
         ' The reader thread: raises OnConnected and OnReadyToSend, then OnDataIn for what arrives,
         ' and OnDisconnected when the far side closes (a local Disconnect raises its own).
         Private Sub ReadLoop(ByVal objC As TcpClient)
-            Dim strDescription As String = "Disconnected by remote host"
             Dim bytBuffer(8191) As Byte
             Dim strLine As String = ""
-            Dispatch(Sub() RaiseEvent OnConnected(Me, New IpportConnectedEventArgs(0, "OK")))
+            Dispatch(Sub() RaiseEvent OnConnected(Me, New IpportConnectedEventArgs(0)))
             Dispatch(Sub() RaiseEvent OnReadyToSend(Me, New IpportReadyToSendEventArgs()))
             Try
                 Dim objStream As NetworkStream = objC.GetStream()
@@ -136,13 +135,12 @@ Namespace nsoftware.IPWorks
                         Loop
                     End If
                 Loop
-            Catch ex As Exception
-                strDescription = ex.Message
+            Catch
             End Try
             ' Only a connection still current was closed by the far side.
             If Interlocked.CompareExchange(objClient, Nothing, objC) Is objC Then
                 objC.Close()
-                Dispatch(Sub() RaiseEvent OnDisconnected(Me, New IpportDisconnectedEventArgs(0, strDescription)))
+                Dispatch(Sub() RaiseEvent OnDisconnected(Me, New IpportDisconnectedEventArgs()))
             End If
         End Sub
 
@@ -152,7 +150,7 @@ Namespace nsoftware.IPWorks
                 subEvent()
             Catch ex As Exception
                 Try
-                    RaiseEvent OnError(Me, New IpportErrorEventArgs(1, ex.Message))
+                    RaiseEvent OnError(Me, New IpportErrorEventArgs(ex.Message))
                 Catch
                 End Try
             End Try
@@ -168,10 +166,8 @@ Namespace nsoftware.IPWorks
     Public Class IpportConnectedEventArgs
         Inherits EventArgs
         Public ReadOnly StatusCode As Integer
-        Public ReadOnly Description As String
-        Public Sub New(ByVal intStatusCode As Integer, ByVal strDescription As String)
+        Public Sub New(ByVal intStatusCode As Integer)
             StatusCode = intStatusCode
-            Description = strDescription
         End Sub
     End Class
 
@@ -191,20 +187,12 @@ Namespace nsoftware.IPWorks
 
     Public Class IpportDisconnectedEventArgs
         Inherits EventArgs
-        Public ReadOnly StatusCode As Integer
-        Public ReadOnly Description As String
-        Public Sub New(ByVal intStatusCode As Integer, ByVal strDescription As String)
-            StatusCode = intStatusCode
-            Description = strDescription
-        End Sub
     End Class
 
     Public Class IpportErrorEventArgs
         Inherits EventArgs
-        Public ReadOnly ErrorCode As Integer
         Public ReadOnly Description As String
-        Public Sub New(ByVal intErrorCode As Integer, ByVal strDescription As String)
-            ErrorCode = intErrorCode
+        Public Sub New(ByVal strDescription As String)
             Description = strDescription
         End Sub
     End Class
