@@ -845,11 +845,15 @@ Public Class DialogAGWPEPacket
 #Region "UI Status Update Methods"
     ''' <summary>
     ''' Can be called from socket events. Off the UI thread it re-invokes itself synchronously and
-    ''' swallows failures, such as the form already closing. Empty text leaves the label unchanged.
+    ''' swallows failures; once the form is disposed it does nothing. The form, not the label, is
+    ''' asked whether to invoke, since the form is what is invoked on. Empty text leaves the label
+    ''' unchanged.
     ''' </summary>
     Public Sub UpdateLabel(ByVal txtLabelText As String)
 
-        If lblPortCount.InvokeRequired Then
+        If IsDisposed OrElse Disposing Then Exit Sub
+
+        If Me.InvokeRequired Then
             Dim d As New SetLabelStatusCallback(AddressOf UpdateLabel)
             Try
                 Me.Invoke(d, New Object() {txtLabelText})
@@ -866,7 +870,9 @@ Public Class DialogAGWPEPacket
     ''' </summary>
     Public Sub UpdateBtnPortRefresh(ByVal blnEnableStatus As Boolean, BackColor As Color)
 
-        If btnPortRefresh.InvokeRequired Then
+        If IsDisposed OrElse Disposing Then Exit Sub
+
+        If Me.InvokeRequired Then
             Dim d As New SetBtnPortRefreshStatusCallback(AddressOf UpdateBtnPortRefresh)
             Try
                 Me.Invoke(d, New Object() {blnEnableStatus, BackColor})

@@ -3,6 +3,7 @@
 ' (stubs/CMS), and the AGWPE dialog's port query against the AGWPE stand-in.
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Drawing
 Imports System.Windows.Forms
 Imports SOLRITRA_Packet
 Imports SOLRITRA_Packet.Globals
@@ -215,7 +216,9 @@ Public Class ChannelTests
         End Try
     End Sub
 
-    ' The Packet Channels dialog asks a remote engine for its ports and shows their count.
+    ' The Packet Channels dialog asks a remote engine for its ports and shows their count. The
+    ' count may already stand in the label from the settings, so the test waits for the end of
+    ' the dialog's own query: the refresh button turns lime on success.
     <Fact>
     Public Sub AgwpeDialogPortQueryListsTheEnginePorts()
         objStation = New AgwpeStation
@@ -223,17 +226,21 @@ Public Class ChannelTests
         WriteAgwpeSettings()
         LoadSettings()
         Dim strCount As String = ""
+        Dim objColor As Color
         ' On its own thread so a message box on failure cannot hold the test.
         Dim thrDialog As New Thread(
             Sub()
                 Using objDialog As New DialogAGWPEPacket
                     objDialog.Show()
                     Dim objLabel As Control = objDialog.Controls.Find("lblPortCount", True)(0)
-                    Dim dttEnd As Date = Now.AddSeconds(8)
-                    Do While objLabel.Text <> "2" And Now < dttEnd
+                    Dim objButton As Control = objDialog.Controls.Find("btnPortRefresh", True)(0)
+                    ' Past the dialog's own 10 second watchdog, which paints a failure tomato.
+                    Dim dttEnd As Date = Now.AddSeconds(15)
+                    Do While objButton.BackColor <> Color.Lime And Now < dttEnd
                         Application.DoEvents()
                         Thread.Sleep(20)
                     Loop
+                    objColor = objButton.BackColor
                     strCount = objLabel.Text
                     objDialog.Close()
                 End Using
@@ -241,7 +248,8 @@ Public Class ChannelTests
         thrDialog.IsBackground = True
         thrDialog.SetApartmentState(ApartmentState.STA)
         thrDialog.Start()
-        Assert.True(thrDialog.Join(20000))
+        Assert.True(thrDialog.Join(25000))
+        Assert.Equal(Color.Lime, objColor)
         Assert.Equal("2", strCount)
         Assert.Equal(2, stcTNCProperties.NumberOfPorts)
     End Sub
