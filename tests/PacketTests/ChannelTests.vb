@@ -11,9 +11,9 @@ Imports SOLRITRA_Packet.Globals
 Public Class ChannelTests
     Implements IDisposable
 
-    Private strDirectory As String = Path.Combine(Path.GetTempPath(), "ChannelTests" & Guid.NewGuid.ToString("N"))
+    Friend strDirectory As String = Path.Combine(Path.GetTempPath(), "ChannelTests" & Guid.NewGuid.ToString("N"))
     Private strOldDataFile As String = Environment.GetEnvironmentVariable("WINLINK_STANDIN_DATA")
-    Private objCMS As New CMSStandIn
+    Friend objCMS As New CMSStandIn
     Private objStation As RadioStation
     Friend intRadioPort As Integer = FreePort()
 

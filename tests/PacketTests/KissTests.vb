@@ -1,41 +1,22 @@
 ' Tests of the KISS channel: ServerTNCKiss over the TNCKissInterface replacement, started the way
 ' PrimaryThread starts it, against the KISS TNC + station stand-in (stubs/Radio/KissStation.vb)
 ' and the CMS stand-in (stubs/CMS).
-Imports System.Net
-Imports System.Net.Sockets
 Imports SOLRITRA_Packet
 Imports SOLRITRA_Packet.Globals
 
 Public Class KissTests
     Implements IDisposable
 
-    Private strDirectory As String = Path.Combine(Path.GetTempPath(), "KissTests" & Guid.NewGuid.ToString("N"))
-    Private strOldDataFile As String = Environment.GetEnvironmentVariable("WINLINK_STANDIN_DATA")
-    Private objCMS As New CMSStandIn
+    ' ChannelTests' set-up serves as the fixture, as in JobTests: a CMS stand-in that knows the
+    ' gateway N0GW, and a fresh settings file.
+    Private objSetup As New ChannelTests
     Private objStation As New KissStation
-    Private intKissPort As Integer = ChannelTests.FreePort()
+    Private intKissPort As Integer = objSetup.intRadioPort
 
-    ' A CMS stand-in on a free port that knows the gateway N0GW, and a fresh settings file for a
-    ' KISS TNC over TCP with one channel, N0GW-10, that beacons through a relay.
+    ' The settings for a KISS TNC over TCP with one channel, N0GW-10, that beacons.
     Public Sub New()
-        Directory.CreateDirectory(strDirectory)
-        strLogDirectory = strDirectory & Path.DirectorySeparatorChar
-        Dim intCMSPort As Integer = ChannelTests.FreePort()
-        Dim strDataFile As String = Path.Combine(strDirectory, "WinlinkStandIn.xml")
-        File.WriteAllText(strDataFile, "<WinlinkStandIn><Settings CMSName=""CMS stand-in"" CMSHost=""127.0.0.1"" CMSPort=""" & intCMSPort &
-                          """ TestCMSHost=""127.0.0.1"" TestCMSPort=""" & intCMSPort & """ />" &
-                          "<Account Callsign=""N0GW"" Password=""secret"" GatewayAccess=""true"" /></WinlinkStandIn>")
-        Environment.SetEnvironmentVariable("WINLINK_STANDIN_DATA", strDataFile)
-        objCMS.Start(0, intCMSPort)
-        If objWL2KInterop Is Nothing Then objWL2KInterop = New WinlinkInterop.WinlinkInterop("SOLRITRA Packet")
-        queTNCEvents.Clear()
-        queMainDisplay.Clear()
-
-        Dim strAps As String = Path.Combine(strDirectory, "ExampleKiss.aps")
+        Dim strAps As String = Path.Combine(objSetup.strDirectory, "ExampleKiss.aps")
         File.WriteAllLines(strAps, {"TXDELAY 30", "MAXFRAMESIZE 32", "MAXFRAMES 2", "ACKTIMER 3", "MAXRETRY 5"})
-        objINIFile = New INIFile(Path.Combine(strDirectory, "SOLRITRA Packet.ini"))
-        objINIFile.WriteString("Site Properties", "Base Callsign", "N0GW")
-        objINIFile.WriteString("Site Properties", "Password", "secret")
         objINIFile.WriteString("TNC Properties", "TNC Type", "KISS TNC")
         objINIFile.WriteString("TNC Properties", "Serial Port", "TCP")
         objINIFile.WriteString("TNC Properties", "TCP Host", "127.0.0.1")
@@ -51,28 +32,17 @@ Public Class KissTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         objStation.Stop()
-        objCMS.Stop()
-        Environment.SetEnvironmentVariable("WINLINK_STANDIN_DATA", strOldDataFile)
-        Try : Directory.Delete(strDirectory, True) : Catch : End Try
+        objSetup.Dispose()
     End Sub
 
     Private Shared Function TNCEventsHave(strText As String) As Boolean
         Return queTNCEvents.ToArray().Any(Function(o) CStr(o).Contains(strText))
     End Function
 
-    ' The settings loaded the way Main loads them at start.
-    Private Sub LoadSettings()
-        objSOLRITRAPacketProperties.GetSiteProperties(stcSiteProperties)
-        objSOLRITRAPacketProperties.GetTNCProperties(stcTNCProperties)
-        ReDim stcPortProperties(stcTNCProperties.NumberOfPorts - 1)
-        objSOLRITRAPacketProperties.GetPortProperties(stcPortProperties(0), 1)
-        blnSomePortsEnabled = True
-    End Sub
-
     <Fact>
     Public Sub KissStationIsBridgedToTheCMS()
         objStation.Start(intKissPort)
-        LoadSettings()
+        objSetup.LoadSettings()
         Dim objPrimaryThread As New PrimaryThread
         Try
             ' The channel's KISS parameters and its beacon, through the relay, reach the TNC.
@@ -101,8 +71,8 @@ Public Class KissTests
     <Fact>
     Public Sub KissStationIsDroppedWhenNoCMSAnswers()
         objStation.Start(intKissPort)
-        LoadSettings()
-        objCMS.Stop()
+        objSetup.LoadSettings()
+        objSetup.objCMS.Stop()
         Dim objPrimaryThread As New PrimaryThread
         Try
             Assert.True(objStation.WaitFor("*** BEACON N0GW-10", 20000), objStation.Output)
@@ -116,7 +86,7 @@ Public Class KissTests
 
     <Fact>
     Public Sub InitializeFailsWhenNoKissTncListens()
-        LoadSettings()
+        objSetup.LoadSettings()
         Dim objServer As New ServerTNCKiss
         Assert.False(objServer.Initialize())
         Assert.True(TNCEventsHave("R*** KISS initialization failed: Failed to open TCP Connection"))
@@ -127,7 +97,7 @@ Public Class KissTests
     Public Sub InitializeRejectsABadChannelCallsign()
         objStation.Start(intKissPort)
         objINIFile.WriteString("Port 1 Properties", "Callsign", "N0GW-99")
-        LoadSettings()
+        objSetup.LoadSettings()
         Dim objServer As New ServerTNCKiss
         Assert.False(objServer.Initialize())
         Assert.True(TNCEventsHave("KISS channel 1 has an invalid callsign: N0GW-99"))
