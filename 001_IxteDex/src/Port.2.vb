@@ -113,6 +113,9 @@ Public Class Port
         Else
             ' A new socket object is made on every call, so the host and port always come from the
             ' current settings.
+            If Not Me.objIPPort Is Nothing AndAlso Me.objIPPort.Connected Then
+                Me.objIPPort.Disconnect()
+            End If
             Me.objIPPort = New nsoftware.IPWorks.Ipport()
             Try
                 With objIPPort
@@ -130,6 +133,7 @@ Public Class Port
                 Return False
             End Try
         End If
+        Return True
     End Function
 
     Public Function IsOpen() As Boolean
