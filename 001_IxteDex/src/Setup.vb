@@ -14,12 +14,9 @@ Public Class Setup
     Dim strTemp() As String
     Dim blnTemp As Boolean, intTemp As Integer
 
-    ' Are we using TCP/IP?
-    Globals.blnUseTCP = Me.rdoUseTCP.Checked
-
     ' Do validation, starting with TCP/IP...
     blnTemp = True
-    If Globals.blnUseTCP Then
+    If Me.rdoUseTCP.Checked Then
       ' We want to use the Internet and the user must enter an IP address and port
       ' number in the format 123.123.123.123:1234 or abc.ggg.com:1234.
       ' So look for the colon separator...
@@ -45,17 +42,21 @@ Public Class Setup
       End If
     End If
     ' Choosing the serial port skips this check. On failure the dialog stays open and nothing is
-    ' saved, though blnUseTCP already holds the new choice.
+    ' saved, and blnUseTCP keeps its previous value.
     If Not blnTemp Then
       MsgBox("Not a valid TCP/IP address/port entry...", vbInformation)
       Me.txtURL.Focus()
       Exit Sub
     End If
 
+    ' Are we using TCP/IP?
+    Globals.blnUseTCP = Me.rdoUseTCP.Checked
+
     ' Serial settings are stored whichever connection type is chosen.
     Globals.strSerialPort = Me.cmbPort.Text
     Globals.intBaudRate = CInt(Me.cmbBaudRate.Text)
     Globals.intDataBits = CInt(Me.cmbDataBits.Text)
+    Globals.intWriteTimeout = CInt(Me.txtWriteTimeout.Text)
     ' Option Compare Text makes these string cases ignore letter case; text that matches no case
     ' leaves the global at its previous value.
     Select Case Me.cmbStopBits.Text

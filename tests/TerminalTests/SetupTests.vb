@@ -3,8 +3,8 @@ Imports IxteDex
 
 Public Class SetupTests
 
-    ' Update with a bad "address:port" shows the dialog's message, keeps the dialog open and
-    ' saves nothing.
+    ' Update with a bad "address:port" shows the dialog's message, keeps the dialog open, leaves
+    ' the serial port in use and saves nothing.
     <Theory>
     <InlineData("127.0.0.1")>
     <InlineData("127.0.0.1:0")>
@@ -13,6 +13,7 @@ Public Class SetupTests
     Public Sub BadTcpAddressIsRefused(ByVal strEntry As String)
         UseTestSettings()
         Globals.objINIFile.WriteString("Properties", "IP Address", "unchanged")
+        Globals.blnUseTCP = False
         Using dlgSetup As New Setup()
             dlgSetup.Show()
             dlgSetup.rdoUseTCP.Checked = True
@@ -28,6 +29,7 @@ Public Class SetupTests
             Assert.True(dlgSetup.Visible)
         End Using
         Assert.Equal("unchanged", Globals.objINIFile.GetString("Properties", "IP Address", ""))
+        Assert.False(Globals.blnUseTCP)
     End Sub
 
     ' A good entry and the other choices are saved to the INI file and read back from it as on the
@@ -41,6 +43,7 @@ Public Class SetupTests
             dlgSetup.txtURL.Text = "127.0.0.1:8123"
             dlgSetup.rdoSendCharacter.Checked = True
             dlgSetup.chkLocalEcho.Checked = True
+            dlgSetup.txtWriteTimeout.Text = "2500"
             dlgSetup.btnUpdate.PerformClick()
             Assert.Equal(DialogResult.OK, dlgSetup.DialogResult)
         End Using
@@ -51,6 +54,7 @@ Public Class SetupTests
         Assert.Equal(8123, objRestarted.GetInteger("Properties", "IP Port", 0))
         Assert.Equal(CInt(BufferType.Character), objRestarted.GetInteger("Properties", "Buffer Type", 0))
         Assert.True(objRestarted.GetBoolean("Properties", "Local Echo", False))
+        Assert.Equal(2500, objRestarted.GetInteger("Properties", "Write Timeout", 0))
     End Sub
 
     ' Setup cancelled from the port's menu leaves the window showing what arrives.
