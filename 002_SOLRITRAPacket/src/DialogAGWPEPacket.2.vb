@@ -52,7 +52,7 @@ Public Class DialogAGWPEPacket
             txtAGWCallsign.Focus()
             Exit Sub
         End If
-        If Not WithinLimits(txtAGWIPport.Text, 65536, 1) Then
+        If Not WithinLimits(txtAGWIPport.Text, 65535, 1) Then
             MsgBox("An integer port number between 1 and 65535 is required for AGWPE IP Port.")
             txtAGWIPport.Focus()
             Exit Sub
@@ -175,7 +175,7 @@ Public Class DialogAGWPEPacket
             Static blnChangeIndex As Boolean = False
             If blnChangeIndex Then
                 intPortIndex = nudTNCPort.Value - 1
-                If stcPortProperties.Length > intPortIndex Then
+                If strAGWPortProperties IsNot Nothing AndAlso strAGWPortProperties.Length > intPortIndex Then
                     txtPortName.Text = strAGWPortProperties(intPortIndex)
                 End If
                 objSOLRITRAPacketProperties.GetPortProperties(stcPortProperties(intPortIndex), intPortIndex + 1)
