@@ -137,7 +137,7 @@ Public Class DialogAGWPEPacket
         End If
 
         ' WithinLimits is inclusive at both ends, so "1" passes and "0" fails.
-        If Not WithinLimits(txtAGWIPport.Text, 65536, 1) Then
+        If Not WithinLimits(txtAGWIPport.Text, 65535, 1) Then
             MsgBox("An integer port number between 1 and 65535 is required for AGWPE IP Port.")
             txtAGWIPport.Focus()
             Exit Sub
@@ -441,17 +441,20 @@ Public Class DialogAGWPEPacket
                 .MaxStreams = CInt(nudMaxStreams.Value)
                 ' Check if callsign exists before trying to update the properties table records
                 If Globals.CheckCallsignExists(.Callsign) = False Then
-                    ' By this point the in-memory record already holds the new values; leaving
-                    ' here skips only the store call below.
+                    ' The in-memory record already holds the new values, so the stored port is
+                    ' read back before leaving, and the store call below is skipped.
                     Dim strCall As String = "Error: The callsign " & .Callsign & " is not registered with the Winlink system."
                     MsgBox(strCall)
+                    Globals.objSOLRITRAPacketProperties.GetPortProperties(Globals.stcPortProperties(intPortIndex), intPortIndex + 1)
                     Exit Sub
                 End If
             End With
 
         Catch ex As Exception
-            ' Conversion failures such as a CInt overflow land here and skip the store call.
+            ' Conversion failures such as a CInt overflow land here, read the stored port back
+            ' and skip the store call.
             MessageBox.Show("Exception parsing parameters: " & ex.Message)
+            Globals.objSOLRITRAPacketProperties.GetPortProperties(Globals.stcPortProperties(intPortIndex), intPortIndex + 1)
             Exit Sub
 
         End Try
