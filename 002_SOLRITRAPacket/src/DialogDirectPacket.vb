@@ -206,7 +206,7 @@ Public Class DialogDirectPacket
             blnIsKISSTNC = Globals.IsKissTNC(info.strType)
         End If
 
-        If info.strType = "SCS Tracker" Then
+        If info IsNot Nothing AndAlso info.strType = "SCS Tracker" Then
             cmbTNCBaudRate.Text = "38400"
         End If
         gbBeacon.Visible = blnIsKISSTNC
@@ -422,6 +422,8 @@ Public Class DialogDirectPacket
 
             If CheckCallsignExists(.Callsign) = False Then
                 MsgBox("Error: The callsign " & .Callsign & " is not registered with the Winlink system.")
+                ' The stored port is read back, so the channel registered below is the saved one.
+                objSOLRITRAPacketProperties.GetPortProperties(stcPortProperties(intPort), intPort + 1)
                 Exit Sub
             End If
             objSOLRITRAPacketProperties.UpdatePortProperties(stcPortProperties(intPort), intPort + 1)
@@ -450,11 +452,11 @@ Public Class DialogDirectPacket
             nudTNCPort.Maximum = .NumberOfPorts
             UpdateLabel("Number of TNC ports: " & .NumberOfPorts.ToString, "")
 
-            cmbTNCBaudRate.Text = .SerialBaudRate
             cmbTNCSerialPort.Text = .SerialPort
             txtTNCConfigurationFile.Text = .TNCConfigFile
             blnIsKISSTNC = Globals.IsKissTNC(.TNCType)
             cmbTNCtype.Text = .TNCType
+            cmbTNCBaudRate.Text = .SerialBaudRate
             chkEnablePktLog.Checked = .LogInitialization
         End With
         gbBeacon.Visible = blnIsKISSTNC
@@ -590,6 +592,7 @@ Public Class DialogDirectPacket
         Dim objDlg As New DialogBeaconSetup
         objDlg.dlgDirect = Me
         objDlg.ShowDialog()
+        objDlg.Dispose()
     End Sub
 
 #End Region
