@@ -201,10 +201,13 @@ Public Class DialogLANRAVIO32Packet
 
             Catch
                 MsgBox("Some numeric parameter was invalid (" & Err.Description & ")")
+                Globals.objSOLRITRAPacketProperties.GetPortProperties(Globals.stcPortProperties(intPortIndex), intPortIndex + 1)
+                Exit Sub
             End Try
             '-- Check if the callsign is registered with Winlink Server
             If Not Globals.CheckCallsignExists(.Callsign) Then
                 MsgBox("Error: The callsign " & .Callsign & " is not registered with the Winlink system.")
+                Globals.objSOLRITRAPacketProperties.GetPortProperties(Globals.stcPortProperties(intPortIndex), intPortIndex + 1)
                 Exit Sub
             End If
 
