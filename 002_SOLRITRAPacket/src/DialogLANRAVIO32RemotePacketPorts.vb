@@ -67,6 +67,11 @@ Public Class DialogLANRAVIO32RemotePacketPorts
             cmbDirection.Focus()
             Exit Sub
         End If
+        If Not CheckCallsignExists(txtCallsign.Text.Trim.ToUpper) Then
+            MsgBox("Error: The callsign " & txtCallsign.Text.Trim.ToUpper & " is not registered with the Winlink system.")
+            txtCallsign.Focus()
+            Exit Sub
+        End If
 
         ' Guarantees that slot intPortIndex exists before it is written.
         ReDim Preserve stcRemotePortProperties(nudTNCPort.Maximum - 1)
@@ -214,10 +219,10 @@ Public Class DialogLANRAVIO32RemotePacketPorts
     Private Sub btnDeletePort_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDeletePort.Click
         Dim intCount As Integer
         ' Remove this channel from the Winlink.ORG database
-        For intCount = 1 To intNumberofRemoteports
+        For intCount = 0 To intNumberofRemoteports - 1
             Call RemoveSOLRITRAChannelOnWLWMaster(intCount)
             ' An empty string replaces the section's contents, leaving it with no keys.
-            WritePrivateProfileSection("Remote Port " & intCount.ToString & " Properties", "", strExecutionDirectory & strProductName & ".ini")
+            WritePrivateProfileSection("Remote Port " & (intCount + 1).ToString & " Properties", "", strExecutionDirectory & strProductName & ".ini")
         Next
         ' Shifts each later entry down one slot over the deleted one.
         For intCount = intPortIndex To intNumberofRemoteports - 2
