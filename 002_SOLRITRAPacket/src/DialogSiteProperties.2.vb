@@ -92,6 +92,7 @@ Public Class DialogSiteProperties
             chkSendDiagnosticInfo.Checked = .blnSendDiagnosticInfo
 
             chkArchive.Checked = .ArchiveLogs
+            chkStartMinimized.Checked = .StartMinimized
 
             txtLogFilesExpireDays.Text = .LogFilesExpireDays.ToString
 
@@ -285,7 +286,7 @@ Public Class DialogSiteProperties
             txtTCPTimeout.Focus()
             Return
         End If
-        If CInt(txtTCPTimeout.Text.Trim) < 5 Or CInt(txtTCPTimeout.Text) > 20 Then
+        If Math.Round(CDbl(txtTCPTimeout.Text.Trim)) < 5 Or Math.Round(CDbl(txtTCPTimeout.Text)) > 20 Then
             MsgBox("TCP/IP Timeout must be an integer value between 5 and 20", vbInformation)
             txtTCPTimeout.Focus()
             Return
@@ -297,8 +298,13 @@ Public Class DialogSiteProperties
             Return
         End If
         ' Only a lower bound is checked.
-        If CInt(txtLogFilesExpireDays.Text.Trim) < 1 Then
+        If Math.Round(CDbl(txtLogFilesExpireDays.Text.Trim)) < 1 Then
             MsgBox("Log file expire days must be at least 1", vbInformation)
+            txtLogFilesExpireDays.Focus()
+            Return
+        End If
+        If Math.Round(CDbl(txtLogFilesExpireDays.Text.Trim)) > Integer.MaxValue Then
+            MsgBox("Log file expire days is too large", vbInformation)
             txtLogFilesExpireDays.Focus()
             Return
         End If
@@ -337,21 +343,10 @@ Public Class DialogSiteProperties
             .blnReportDisabledChannels = chkReportDisabledChannels.Checked
             .blnSendDiagnosticInfo = chkSendDiagnosticInfo.Checked
             .blnDoIoTrace = chkDoIoTrace.Checked
-            blnInhibitAutoupdate = chkInhibitAutoupdate.Checked
             .UseAGWPE = rdoAGWPE.Checked
             .UseLANRAVIO32 = rdoLANRAVIO32.Checked
             .ArchiveLogs = chkArchive.Checked
             .PrivateStation = rdoPrivate.Checked
-
-            'write all properties into system
-            If Not objINIFile.SavePropertiesToSystem() Then
-                MsgBox("Unable to update Sysop Records on Winlink Web database.", vbInformation)
-            End If
-            If IsMARS() Then
-                blnMars = True
-            Else
-                blnMars = False
-            End If
 
             .LogFilesExpireDays = CInt(txtLogFilesExpireDays.Text.Trim)
             .TCPTimeout = CInt(txtTCPTimeout.Text.Trim)
@@ -367,6 +362,16 @@ Public Class DialogSiteProperties
                 .ServiceCodeType = enmServiceCodeType.EmCommSct
             Else
                 .ServiceCodeType = enmServiceCodeType.CustomSct
+            End If
+
+            'write all properties into system
+            If Not objINIFile.SavePropertiesToSystem() Then
+                MsgBox("Unable to update Sysop Records on Winlink Web database.", vbInformation)
+            End If
+            If IsMARS() Then
+                blnMars = True
+            Else
+                blnMars = False
             End If
 
             ' By this point the new values are already in stcSiteProperties and saved. A rejected
