@@ -108,6 +108,7 @@ Public Class DialogSiteProperties
                 txtSOLRITRARelayAddress.Enabled = False
             End If
             chkDoIoTrace.Checked = .blnDoIoTrace
+            chkStartMinimized.Checked = .StartMinimized
 
             ' These two autoupdate settings are globals outside stcSiteProperties.
             chkAutoupdateTest.Checked = blnAutoupdateTest
@@ -333,7 +334,7 @@ Public Class DialogSiteProperties
         End If
 
         ' Accepts 5 to 20 inclusive: "4" and "21" fail, "5" and "20" pass.
-        If CInt(txtTCPTimeout.Text.Trim) < 5 Or CInt(txtTCPTimeout.Text) > 20 Then
+        If Math.Round(CDbl(txtTCPTimeout.Text.Trim)) < 5 Or Math.Round(CDbl(txtTCPTimeout.Text)) > 20 Then
             MsgBox("TCP/IP Timeout must be an integer value between 5 and 20",
                     MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
             txtTCPTimeout.Focus()
@@ -347,9 +348,15 @@ Public Class DialogSiteProperties
             Exit Sub
         End If
 
-        ' Zero or a negative number of days is refused; there is no upper limit.
-        If CInt(txtLogFilesExpireDays.Text.Trim) < 1 Then
+        ' Zero or a negative number of days is refused, and so is one past the Integer range.
+        If Math.Round(CDbl(txtLogFilesExpireDays.Text.Trim)) < 1 Then
             MsgBox("Log file expire days must be at least 1",
+                    MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
+            txtLogFilesExpireDays.Focus()
+            Exit Sub
+        End If
+        If Math.Round(CDbl(txtLogFilesExpireDays.Text.Trim)) > Integer.MaxValue Then
+            MsgBox("Log file expire days is too large",
                     MsgBoxStyle.Information + MsgBoxStyle.OkOnly)
             txtLogFilesExpireDays.Focus()
             Exit Sub
@@ -372,7 +379,10 @@ Public Class DialogSiteProperties
         btnClose.Enabled = False
 
         ' The entries are written into the shared stcSiteProperties before the service checks, so
-        ' a rejection further down leaves them there without reaching UpdateSiteProperties.
+        ' a rejection further down puts the earlier values back without reaching UpdateSiteProperties.
+        Dim stcSavedSiteProperties = stcSiteProperties
+        Dim blnSavedMars As Boolean = blnMars
+        Dim blnSavedInhibitAutoupdate As Boolean = blnInhibitAutoupdate
         With stcSiteProperties
 
             .AddlInfo = txtAdditionalData.Text.Trim
@@ -426,7 +436,7 @@ Public Class DialogSiteProperties
                 blnMars = False
             End If
 
-            ' The CInt conversions cannot fail here because both values passed IsNumeric above.
+            ' The CInt conversions cannot fail here because both values passed the checks above.
             .LogFilesExpireDays = CInt(txtLogFilesExpireDays.Text.Trim)
             .TCPTimeout = CInt(txtTCPTimeout.Text.Trim)
 
@@ -454,6 +464,9 @@ Public Class DialogSiteProperties
                         MsgBoxStyle.Information)
                 ' On rejection the dialog stays open with its buttons enabled so the operator can
                 ' correct the entries.
+                stcSiteProperties = stcSavedSiteProperties
+                blnMars = blnSavedMars
+                blnInhibitAutoupdate = blnSavedInhibitAutoupdate
                 btnUpdate.Enabled = True
                 btnClose.Enabled = True
                 Return
@@ -471,6 +484,9 @@ Public Class DialogSiteProperties
                         "Please contact the Winlink System Administrator " &
                         "to request gateway access privilege.", _
                         MsgBoxStyle.Information)
+                stcSiteProperties = stcSavedSiteProperties
+                blnMars = blnSavedMars
+                blnInhibitAutoupdate = blnSavedInhibitAutoupdate
                 btnUpdate.Enabled = True
                 btnClose.Enabled = True
                 Return

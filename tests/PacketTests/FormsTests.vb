@@ -44,6 +44,54 @@ Public Class FormsTests
         End Try
     End Sub
 
+    ' Site Properties shows the stored Start Minimized, and a password the CMS refuses is not
+    ' kept once the dialog is cancelled.
+    <Fact>
+    Public Sub SitePropertiesKeepTheStoredSiteWhenThePasswordIsRefused()
+        Dim objSetup As New ChannelTests
+        Try
+            objINIFile.WriteBoolean("Main Window", "Start Minimized", True)
+            objSetup.LoadSettings()
+            Using dlgSite As New DialogSiteProperties
+                dlgSite.Show()
+                Assert.True(ChannelTests.WaitUntil(Function()
+                                                       Application.DoEvents()
+                                                       Return dlgSite.btnUpdate.Enabled
+                                                   End Function, 20000))
+                Assert.True(dlgSite.chkStartMinimized.Checked)
+                dlgSite.txtGridSquare.Text = "FN42ab"
+                dlgSite.txtSysopName.Text = "Ann Op"
+                dlgSite.txtEmail.Text = "ann@example.com"
+                dlgSite.txtStreetAddress1.Text = "1 Main St"
+                dlgSite.txtCity.Text = "Town"
+                dlgSite.txtState.Text = "NA"
+                dlgSite.txtCountry.Text = "USA"
+                dlgSite.txtPostalCode.Text = "NA"
+                dlgSite.rdoDirect.Checked = True
+                dlgSite.txtPassword.Text = "wrong"
+                ' Every message box the refusal brings is answered, then the dialog is cancelled.
+                Dim lstBefore As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+                Dim intMessages As Integer
+                Using tmrAnswer As New Timer With {.Interval = 100}
+                    AddHandler tmrAnswer.Tick, Sub()
+                                                   For Each frmBox As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not lstBefore.Contains(f)).ToList()
+                                                       intMessages += 1
+                                                       frmBox.Close()
+                                                   Next
+                                               End Sub
+                    tmrAnswer.Start()
+                    dlgSite.btnUpdate.PerformClick()
+                End Using
+                Assert.True(intMessages > 0)
+                Assert.True(dlgSite.Visible)
+                dlgSite.btnClose.PerformClick()
+            End Using
+            Assert.Equal("secret", stcSiteProperties.Password)
+        Finally
+            objSetup.Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AboutShowsTheProgramAndItsVersionAndCloses()
         strProductName = "SOLRITRA Packet"
