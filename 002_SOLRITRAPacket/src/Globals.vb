@@ -758,7 +758,7 @@ Public Module Globals
         strParts = strCallsign.Split("-"c)
         If strParts.Length > 2 Then Return False              'Too many hyphens
         If strParts(0).Length < 3 Or strParts(0).Length > 7 Then Return False     'The base call must be between 3 and 7 characters
-        For Each strChar As String In strParts(0).Substring(0, 4)       'Only test the first four characters
+        For Each strChar As String In strParts(0).Substring(0, Math.Min(4, strParts(0).Length))       'Only test the first four characters
             If strAlphaNumerics.Substring(27).IndexOf(strChar) <> -1 Then
                 blnDigitFound = True
             End If
@@ -787,7 +787,7 @@ Public Module Globals
         Dim varChar() As Char = strCallsign.ToUpper.ToCharArray
         Try
             If varChar(0) = "M"c Then Return False
-            If (varChar(0) >= "A"c And varChar(1) <= "Z"c) AndAlso (varChar(1) >= "A"c And varChar(1) <= "Z"c) AndAlso
+            If (varChar(0) >= "A"c And varChar(0) <= "Z"c) AndAlso (varChar(1) >= "A"c And varChar(1) <= "Z"c) AndAlso
            (varChar(2) >= "A"c And varChar(2) <= "Z"c) AndAlso (varChar(3) >= "0"c And varChar(3) <= "9"c) Then
                 Return True
             End If

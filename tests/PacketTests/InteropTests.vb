@@ -101,6 +101,12 @@ Public Class InteropTests
         Assert.Equal(If(blnPasswordOK, "Ann Op", Nothing), If(objRecord Is Nothing, Nothing, objRecord.SysopName))
     End Sub
 
+    ' The shortest base call, three characters, is judged like a longer one.
+    <Fact>
+    Public Sub ThreeCharacterBaseCallIsAValidHamCallsign()
+        Assert.True(IsValidHamCallsign("K1A"))
+    End Sub
+
     ' The site password is kept encrypted in the ini file and only the same callsign's key opens it.
     <Fact>
     Public Sub StoredPasswordIsEncryptedAndReadBackForTheSameCallsign()
