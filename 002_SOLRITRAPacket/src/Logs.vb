@@ -193,6 +193,8 @@ Public Class Logs
             If colArchiveFiles.Count > 0 Then queTNCEvents.Enqueue("G*** Archive Complete!... " & Application.ProductName & " LogArchive.zip now archives " & ArchiveCount.ToString & " log files.")
         Catch
             WriteException("[Logs.ArchiveOldLogFiles] " & Err.Description, False)
+        Finally
+            zip.Dispose()
         End Try
     End Sub
 
