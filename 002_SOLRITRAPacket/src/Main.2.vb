@@ -80,13 +80,14 @@ Public Class Main
             objWL2KInterop = New WinlinkInterop.WinlinkInterop("WL2K")
             objWL2KInterop.SetWebServiceKey("YOUR_WEB_SERVICE_KEY")
             objWL2KInterop.SetAccountAccessCode("YOUR_ACCOUNT_ACCESS_CODE")
-            If stcSiteProperties.strDNSServer <> "" Then
-                queTCPEvents.Enqueue("G*** Using DNS server " & stcSiteProperties.strDNSServer)
-                objWL2KInterop.SetDNSServer(stcSiteProperties.strDNSServer)
-            End If
         End If
 
         objSOLRITRAPacketProperties.GetSiteProperties(stcSiteProperties)
+
+        If stcSiteProperties.strDNSServer <> "" Then
+            queTCPEvents.Enqueue("G*** Using DNS server " & stcSiteProperties.strDNSServer)
+            objWL2KInterop.SetDNSServer(stcSiteProperties.strDNSServer)
+        End If
 
         ' This check must run after GetSiteProperties has loaded BaseCall and GridSquare, and
         ' before anything uses them.
@@ -212,8 +213,8 @@ Public Class Main
     ''' The form is kept at least 450 by 300, and the status label follows the form width minus 40.
     ''' </summary>
     Private Sub Main_Resize(sender As System.Object, e As System.EventArgs) Handles MyBase.Resize
-        If stcSiteProperties.Width < 450 Then Me.Width = 450
-        If stcSiteProperties.Height < 300 Then Me.Height = 300
+        If Me.Width < 450 Then Me.Width = 450
+        If Me.Height < 300 Then Me.Height = 300
         lblStatus.Width = Me.Width - 40
     End Sub
 
@@ -373,6 +374,7 @@ Public Class Main
                 MsgBox("No links in progress or no link selected...", MsgBoxStyle.Information)
             End If
         Catch
+            MsgBox("Unable to disconnect the link: " & Err.Description, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 
@@ -528,7 +530,7 @@ Public Class Main
             queTNCEvents.Enqueue("G*** Restarting TNC on port " & stcTNCProperties.SerialPort & ".")
             ' If the terminal program is missing, the primary thread and timer are started again,
             ' because they were stopped above.
-            objPrimaryThread = New PrimaryThread
+            If objPrimaryThread Is Nothing Then objPrimaryThread = New PrimaryThread
             tmrOneSecond.Enabled = True
         End If
     End Sub
@@ -1246,8 +1248,11 @@ Public Class Main
         If intTNCProcessId <> -1 Then
             ' See if it is still running
             Try
-                Process.GetProcessById(intTNCProcessId).Kill()
-                Thread.Sleep(500)
+                Dim P As Process = Process.GetProcessById(intTNCProcessId)
+                If P.ProcessName = Path.GetFileNameWithoutExtension(strKISSmodem) Then
+                    P.Kill()
+                    Thread.Sleep(500)
+                End If
             Catch ex As Exception
                 WriteException("/// Exception killing KISS TNC: " & Err.Description, True) 'Application no longer running
             End Try
@@ -1532,13 +1537,15 @@ Public Class Main
             o.Multiselect = True
 
             If o.ShowDialog = DialogResult.OK Then
-                Try
-                    ' Open the chosen file with its associated program.
-                    System.Diagnostics.Process.Start(o.FileName)
-                Catch
-                    ' If Windows cannot find the file an error will be thrown.     
-                    MsgBox(Err.Description, MsgBoxStyle.Information)
-                End Try
+                For Each strFile As String In o.FileNames
+                    Try
+                        ' Open the chosen file with its associated program.
+                        System.Diagnostics.Process.Start(strFile)
+                    Catch
+                        ' If Windows cannot find the file an error will be thrown.     
+                        MsgBox(Err.Description, MsgBoxStyle.Information)
+                    End Try
+                Next
 
             End If
 
