@@ -115,16 +115,17 @@ Public Class Main
             ' any service call is made.
             Dim strKey As String = objWL2KInterop.DecryptString("<ENCRYPTED_WEB_SERVICE_KEY>", "<DECRYPTION_PASSWORD>")
             objWL2KInterop.SetWebServiceKey(strKey)
-
-            If stcSiteProperties.strDNSServer <> "" Then
-                queTCPEvents.Enqueue("G*** Using DNS server " & stcSiteProperties.strDNSServer)
-                objWL2KInterop.SetDNSServer(stcSiteProperties.strDNSServer)
-            End If
         End If
 
         ' Everything after this reads the freshly loaded site properties, including the
         ' corrupted-INI check and the callsign given to the interop object.
         objSOLRITRAPacketProperties.GetSiteProperties(stcSiteProperties)
+
+        If stcSiteProperties.strDNSServer <> "" Then
+            queTCPEvents.Enqueue("G*** Using DNS server " & stcSiteProperties.strDNSServer)
+            objWL2KInterop.SetDNSServer(stcSiteProperties.strDNSServer)
+        End If
+
         ' When the user picks a backup INI, RestartServer closes the form. Main_FormClosed then
         ' sees a non-empty strOldIniFile and calls UseOldIniFile to put that file in place before
         ' the new process starts. Exit Sub skips the rest of the load.
@@ -254,11 +255,11 @@ Public Class Main
 
     Private Sub Main_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
 
-        If stcSiteProperties.Width < 450 Then
+        If Me.Width < 450 Then
             Me.Width = 450
         End If
 
-        If stcSiteProperties.Height < 300 Then
+        If Me.Height < 300 Then
             Me.Height = 300
         End If
 
@@ -393,7 +394,7 @@ Public Class Main
 
         blnLaunchedKISSTNC = False
 
-        objINIFile.WriteInteger("Packet TNC", "KISS Modem Process Id", -1)
+        objINIFile.WriteInteger("KISS TNC", "KISS Modem Process Id", -1)
 
         ' The tick is already off, so the panes are drained directly to show the closing message.
         ShowTNCEvents()
@@ -435,6 +436,7 @@ Public Class Main
             End If
 
         Catch
+            MsgBox("Unable to disconnect the link: " & Err.Description, MsgBoxStyle.Exclamation)
         End Try
 
     End Sub
@@ -615,14 +617,14 @@ Public Class Main
         End If
 
         ' If the terminal program is found, it is started and the form closes. If it is missing, a
-        ' new PrimaryThread is created and the tick resumes.
+        ' new PrimaryThread is created unless the AGWPE one still runs, and the tick resumes.
         If My.Computer.FileSystem.FileExists(strExecutionDirectory & "\SOLRITRA Simple Terminal.exe") Then
             Shell(strExecutionDirectory & "\SOLRITRA Simple Terminal.exe", AppWinStyle.NormalFocus)
             Me.Close()
         Else
             MsgBox("SOLRITRA Simple Terminal.exe not found.", MsgBoxStyle.Information)
             queTNCEvents.Enqueue("G*** Restarting TNC on port " & stcTNCProperties.SerialPort & ".")
-            objPrimaryThread = New PrimaryThread
+            If objPrimaryThread Is Nothing Then objPrimaryThread = New PrimaryThread
             tmrOneSecond.Enabled = True
         End If
 
@@ -881,7 +883,7 @@ Public Class Main
         While queTNCEvents.Count > 0
 
             strEventRecord = CStr(queTNCEvents.Dequeue)
-            If strEventRecord = strLastEvent Then Exit Sub 'Suppress duplicate displays
+            If strEventRecord = strLastEvent Then Continue While 'Suppress duplicate displays
             strLastEvent = strEventRecord
 
             Select Case strEventRecord.Chars(0)
@@ -1275,10 +1277,12 @@ Public Class Main
             End If
 
             'Start a thread for the MQTT communications
-            thrMQTT = New Thread(AddressOf MQTTwork)
-            ' A background thread does not keep the process alive after the form closes.
-            thrMQTT.IsBackground = True
-            thrMQTT.Start()
+            If thrMQTT Is Nothing OrElse Not thrMQTT.IsAlive Then
+                thrMQTT = New Thread(AddressOf MQTTwork)
+                ' A background thread does not keep the process alive after the form closes.
+                thrMQTT.IsBackground = True
+                thrMQTT.Start()
+            End If
 
             ' With no base callsign the site dialog opens. If the callsign is still blank
             ' afterwards, the form closes. A non-interactive session is halted instead, because no
@@ -1476,8 +1480,13 @@ Public Class Main
         intTNCProcessId = objINIFile.GetInteger("KISS TNC", "KISS Modem Process Id", -1)
         If intTNCProcessId <> -1 Then
             Try
-                Process.GetProcessById(intTNCProcessId).Kill()
-                Thread.Sleep(500)
+                ' The name is compared first, so an unrelated process that reused the id is left
+                ' alone.
+                Dim objProcess As Process = Process.GetProcessById(intTNCProcessId)
+                If objProcess.ProcessName = Path.GetFileNameWithoutExtension(strKISSmodem) Then
+                    objProcess.Kill()
+                    Thread.Sleep(500)
+                End If
             Catch
                 WriteException("/// Exception killing KISS TNC: " & Err.Description, True)
             End Try
@@ -1835,13 +1844,15 @@ Public Class Main
             objDialog.RestoreDirectory = True
             objDialog.Multiselect = True
 
-            ' The chosen log file or zip opens with whatever program Windows associates with it.
+            ' Each chosen log file or zip opens with whatever program Windows associates with it.
             If objDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
-                Try
-                    Process.Start(objDialog.FileName)
-                Catch
-                    MsgBox(Err.Description, MsgBoxStyle.Information)
-                End Try
+                For Each strFileName As String In objDialog.FileNames
+                    Try
+                        Process.Start(strFileName)
+                    Catch
+                        MsgBox(Err.Description, MsgBoxStyle.Information)
+                    End Try
+                Next
             End If
         Catch
             WriteException("[Main.mnuView_Click] " & Err.Description, True)
