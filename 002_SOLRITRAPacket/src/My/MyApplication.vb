@@ -60,8 +60,11 @@ Namespace My
 
             ' This short entry is written before ReportUnhandledException appends its own fuller
             ' entry for the same exception, so one fault yields two log records.
-            Dim strMsg As String = Globals.TimestampEx() & "SOLRITRA Packet [" & Globals.strProductVersion & "] " & s.ToString() & ": " & vbCrLf & e.Exception.Message & vbCrLf & e.Exception.StackTrace & vbCrLf & e.Exception.TargetSite.ToString() & vbCrLf & vbCrLf
-            My.Computer.FileSystem.WriteAllText(Globals.strLogDirectory & "Unhandled Exceptions.log", strMsg, True)
+            Dim strMsg As String = Globals.TimestampEx() & "SOLRITRA Packet [" & Globals.strProductVersion & "] " & s.ToString() & ": " & vbCrLf & e.Exception.Message & vbCrLf & e.Exception.StackTrace & vbCrLf & Convert.ToString(e.Exception.TargetSite) & vbCrLf & vbCrLf
+            Try
+                My.Computer.FileSystem.WriteAllText(Globals.strLogDirectory & "Unhandled Exceptions.log", strMsg, True)
+            Catch
+            End Try
 
             ReportUnhandledException(s, e.Exception, "MyUnhandledException")
 
@@ -116,7 +119,7 @@ Namespace My
             Dim strPrefix As String = "SOLRITRA_Packet."
 
             Try
-                Dim strMsg As String = Globals.TimestampEx() & " (" & strType & ") " & s.ToString() & ": " & vbCrLf & e.ToString() & vbCrLf & e.TargetSite.ToString() & vbCrLf
+                Dim strMsg As String = Globals.TimestampEx() & " (" & strType & ") " & s.ToString() & ": " & vbCrLf & Convert.ToString(e) & vbCrLf & If(e Is Nothing, "", Convert.ToString(e.TargetSite)) & vbCrLf
                 Try
                     My.Computer.FileSystem.WriteAllText(Globals.strLogDirectory & "Unhandled Exceptions.log", strMsg, True)
                 Catch
@@ -157,8 +160,8 @@ Namespace My
                 ' The messages of the inner exceptions are joined with "$", the same separator
                 ' used for stack lines, and blank inner messages are skipped.
                 Dim objEx As Exception = e
-                Dim strMessage As String = objEx.Message.Trim()
-                Do Until IsNothing(objEx.InnerException)
+                Dim strMessage As String = If(objEx Is Nothing, "", objEx.Message.Trim())
+                Do Until objEx Is Nothing OrElse IsNothing(objEx.InnerException)
                     objEx = objEx.InnerException
                     If Not String.IsNullOrWhiteSpace(objEx.Message) Then strMessage = strMessage & "$" & objEx.Message.Trim()
                 Loop
