@@ -512,7 +512,7 @@ Public Class PacketKissInitializers
 
             ' Returns without Close so ErrorDescription can still read the port's error text;
             ' the caller's Close releases it.
-            If objSerialInitializer.blnInitOK = False Then Return False
+            If objSerialInitializer.blnInitOK = False OrElse objSerialInitializer.objSerial Is Nothing Then Return False
 
             ' Return the SCS Tracker to a known state
             If Not RecoverTNC() Then
@@ -723,7 +723,7 @@ Public Class PacketKissInitializers
 
             objSerialInitializer = New SerialPortInitializer
 
-            If objSerialInitializer.blnInitOK = False Then Return False
+            If objSerialInitializer.blnInitOK = False OrElse objSerialInitializer.objSerial Is Nothing Then Return False
 
             ' Return the SCS TNC to a known state
             If Not RecoverTNC() Then
@@ -863,7 +863,7 @@ Public Class PacketKissInitializers
 
             objSerialInitializer = New SerialPortInitializer
 
-            If objSerialInitializer.blnInitOK = False Then Return False
+            If objSerialInitializer.blnInitOK = False OrElse objSerialInitializer.objSerial Is Nothing Then Return False
 
             ' Return the KENWOOD TNC to VT-Conversation Mode
             If Not RecoverTNC() Then
@@ -1019,7 +1019,7 @@ Public Class PacketKissInitializers
 
             objSerialInitializer = New SerialPortInitializer
 
-            If objSerialInitializer.blnInitOK = False Then Return False
+            If objSerialInitializer.blnInitOK = False OrElse objSerialInitializer.objSerial Is Nothing Then Return False
 
             ' Return the TAPR TNC to VT-Conversation Mode
             If Not RecoverTNC() Then
@@ -1114,7 +1114,7 @@ Public Class PacketKissInitializers
 
             objSerialInitializer = New SerialPortInitializer
 
-            If objSerialInitializer.blnInitOK = False Then Return False
+            If objSerialInitializer.blnInitOK = False OrElse objSerialInitializer.objSerial Is Nothing Then Return False
 
             ' Return the TNC to a known state
             If Not RecoverTNC() Then
