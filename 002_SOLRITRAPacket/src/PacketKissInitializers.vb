@@ -401,7 +401,11 @@ Public Class PacketKissInitializers
                 If iRead <> iToRead Then Logs.WriteException("[PacketInitializer.DataReceivedEvent] Byte count received does not match byte count expected", False)
                 ' Each chunk is trimmed before it is appended, so whitespace and line endings at
                 ' chunk edges are dropped and the text of two chunks can run together.
-                strCommandResponse &= GetString(bytBuffer, 0, -1).Trim
+                Dim strChunk As String = GetString(bytBuffer, 0, -1).Trim
+                Dim strOld As String
+                Do
+                    strOld = strCommandResponse
+                Loop Until Threading.Interlocked.CompareExchange(strCommandResponse, strOld & strChunk, strOld) Is strOld
             Catch ex As Exception
                 Logs.WriteException("[PacketInitializer.DataReceivedEvent] exception: " & ex.Message, False)
             End Try
