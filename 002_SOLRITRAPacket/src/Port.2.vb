@@ -73,7 +73,7 @@ Public Class Port
     ''' Closes whichever objects exist, regardless of the current mode.
     ''' </summary>
     Public Sub Close()
-        If objSerial IsNot Nothing Then
+        If objSerial IsNot Nothing AndAlso objSerial.IsOpen Then
             objSerial.DiscardOutBuffer()
             objSerial.DiscardInBuffer()
             objSerial.Close()
@@ -90,7 +90,10 @@ Public Class Port
         If blnUseTCP = False Then
             ' Up to five attempts, 90 ms apart.
             For cnt As Integer = 1 To 5
-                objSerial.Open()
+                Try
+                    objSerial.Open()
+                Catch ex As Exception When cnt < 5
+                End Try
 
                 If objSerial.IsOpen Then Exit For
                 System.Threading.Thread.Sleep(90)
@@ -150,6 +153,11 @@ Public Class Port
                 .DtrEnable = True
             End With
         Else
+            If objIPPort IsNot Nothing Then
+                objIPPort.Disconnect()
+                objIPPort.Dispose()
+            End If
+
             objIPPort = New nsoftware.IPWorks.Ipport
 
             With objIPPort
@@ -169,23 +177,27 @@ Public Class Port
                 Return objSerial.IsOpen
             End If
         Else
-            Return objIPPort.Connected
+            Return objIPPort IsNot Nothing AndAlso objIPPort.Connected
         End If
     End Function
 
     ''' <summary>
-    ''' A buffer is queued and DataReceived raised on every call, even when the read throws. A zero
-    ''' count queues an empty array.
+    ''' A buffer of the bytes read is queued and DataReceived raised on every call whose read
+    ''' succeeds. A zero count queues an empty array.
     ''' </summary>
     Private Sub OnSerialDataReceived(ByVal s As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles objSerial.DataReceived
         Dim bytCount As Integer = objSerial.BytesToRead
         Dim bytBuffer(bytCount - 1) As Byte
+        Dim bytRead As Integer
 
         Try
-            objSerial.Read(bytBuffer, 0, bytCount)
+            bytRead = objSerial.Read(bytBuffer, 0, bytCount)
         Catch
             WriteException("[Port.OnSerialDataReceived] " + Err.Description, False)
+            Exit Sub
         End Try
+
+        If bytRead < bytCount Then ReDim Preserve bytBuffer(bytRead - 1)
 
         queReceivedData.Enqueue(bytBuffer)
 
