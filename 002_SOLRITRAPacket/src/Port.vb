@@ -364,7 +364,8 @@ Public Class Port
             ReDim bytInput(intNumBytes - 1)
 
             Try
-                objSerial.Read(bytInput, 0, intNumBytes)
+                intNumBytes = objSerial.Read(bytInput, 0, intNumBytes)
+                If intNumBytes < bytInput.Length Then ReDim Preserve bytInput(intNumBytes - 1)
             Catch
                 WriteException("[Port.OnSerialDataReceived] Error reading serial data: " & Err.Description, False)
                 Exit Sub
