@@ -18,10 +18,13 @@ Public Class PrimaryThread
     Dim dttLastTNCPing As Date = Now
     Dim dttLastStatSave As Date
     Dim dttLastServerStart As Date = Now
+    Dim objStatsLock As New Object
+    Dim ctlMainMenu As Control
 
     Public Sub New()
         dttTNCTimestamp = Now
         Main.mnuFile.Enabled = True
+        ctlMainMenu = Main.mnuMain
 
         ' With a TNC configured but no port enabled, no thread is started.
         If stcTNCProperties.TNCType <> strNoTNC And blnSomePortsEnabled = False Then
@@ -125,18 +128,19 @@ Public Class PrimaryThread
     ''' if no log was written.
     ''' </summary>
     Private Sub ProcessStats()
+        SyncLock objStatsLock
         Try
             If stcPortProperties.Length < 1 Then Exit Sub
 
             '*** Write stats at midnight UTC
             If stcPortProperties(0).StatSaveDate <> Format(Date.UtcNow, "yyyyMMdd") Then
                 If IO.File.Exists(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log") Then
-                    Dim srOutputFile As New IO.StreamWriter(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log", True)
+                    Using srOutputFile As New IO.StreamWriter(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log", True)
 
                     For intCnt As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
                         srOutputFile.Write(TimestampEx() + " Daily connects for port " + (intCnt + 1).ToString + " = " + stcPortProperties(intCnt).ConnectsDay.ToString + vbCrLf)
                     Next
-                    srOutputFile.Close()
+                    End Using
                 End If
 
                 For intCnt As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
@@ -160,6 +164,7 @@ Public Class PrimaryThread
 
         ' Set even after an exception, so a failed save is retried an hour later.
         dttLastStatSave = Now
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -239,7 +244,7 @@ Public Class PrimaryThread
             If objServer.Initialize Then
                 blnNeedsInitialization = False
                 queTNCEvents.Enqueue("G*** " + stcTNCProperties.TNCType + " initialization successful @ " + TimestampEx())
-                Main.mnuMain.BackColor = Color.LightGreen
+                ctlMainMenu.BeginInvoke(Sub() ctlMainMenu.BackColor = Color.LightGreen)
 
                 dttLastServerStart = Now
             Else
@@ -256,7 +261,7 @@ Public Class PrimaryThread
             If objVaraFMServer.Initialize Then
                 blnNeedsInitialization = False
                 queTNCEvents.Enqueue("G*** Vara FM initialization successful @ " + TimestampEx())
-                Main.mnuMain.BackColor = Color.LightGreen
+                ctlMainMenu.BeginInvoke(Sub() ctlMainMenu.BackColor = Color.LightGreen)
 
                 dttLastServerStart = Now
             Else
