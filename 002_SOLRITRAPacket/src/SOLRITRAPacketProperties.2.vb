@@ -124,6 +124,7 @@ Public Class SOLRITRAPacketProperties
             objINIFile.WriteBoolean("Site Properties", "Use AGWPE", objSiteProperties.UseAGWPE)
             objINIFile.WriteBoolean("Site Properties", "Use LANRAVIO32", objSiteProperties.UseLANRAVIO32)
             objINIFile.WriteBoolean("Vara FM TNC", "Enable Vara FM", blnEnableVaraFM)
+            objINIFile.WriteBoolean("Site Properties", "Use Vara FM", objSiteProperties.UseVaraFM)
             objINIFile.WriteBoolean("Site Properties", "Archive Logs", objSiteProperties.ArchiveLogs)
             objINIFile.WriteBoolean("Site Properties", "Use SOLRITRA Relay", objSiteProperties.UseSOLRITRARelay)
             objINIFile.WriteBoolean("Site Properties", "Bypass DNS", objSiteProperties.BypassDNS)
@@ -149,10 +150,12 @@ Public Class SOLRITRAPacketProperties
             ' the callsign does not move the registration.
             If objSiteProperties.BaseCall <> strOldCallsign Then
                 ' Without an internet connection the registration stays under the old callsign.
-                ' strOldCallsign is not updated here, so a later save in the same session again
-                ' compares against the callsign from the last read.
+                ' After the move, strOldCallsign and strOldPassword are updated, so a later save in
+                ' the same session compares against the callsign now registered.
                 If objWL2KInterop.HaveInternetConnection("UpdateSiteProperties", False) Then
                     ChangedCallsign(strOldCallsign, strOldPassword)
+                    strOldCallsign = objSiteProperties.BaseCall
+                    strOldPassword = objSiteProperties.Password
                 End If
             End If
 
