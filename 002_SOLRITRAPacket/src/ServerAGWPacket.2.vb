@@ -456,6 +456,7 @@ Public Class ServerAGWPacket
         Dim objConnectedCall As Globals.ConnectedCall
         Dim bytQueueData() As Byte
         Dim intFrameLimit As Integer
+        Dim cllUpdated As New Collection
 
         SyncLock objConnectedCallsLock
             Try
@@ -468,7 +469,9 @@ Public Class ServerAGWPacket
                     Do While objConnectedCall.FramesOutstanding < intFrameLimit And objConnectedCall.OutboundQueue.Count > 0
 
                         ' All preliminary validations done - write data to TNC
-                        bytQueueData = objConnectedCall.OutboundQueue.Dequeue
+                        bytQueueData = objConnectedCall.OutboundQueue.Peek
+                        If IsDisconnectFrame(bytQueueData) AndAlso objConnectedCall.FramesOutstanding > 0 Then Exit Do
+                        objConnectedCall.OutboundQueue.Dequeue()
                         objConnectedCall.TelnetConnection.SendData(Nothing)   ' trigger lock on the telnet connection
 
                         If IsDisconnectFrame(bytQueueData) Then  ' disconnecting a AGW call - if still connected
@@ -489,6 +492,11 @@ Public Class ServerAGWPacket
                             objConnectedCall.FramesOutstanding += 1
                         End If
                     Loop
+                    cllUpdated.Add(objConnectedCall)
+                Next
+
+                For Each objConnectedCall In cllUpdated
+                    StoreFramesOutstanding(objConnectedCall)
                 Next
 
                 Return
@@ -914,6 +922,7 @@ Public Class ServerAGWPacket
                                 If objConnectedCall.Port = intPort And objConnectedCall.Callsign = strCallsign Then
                                     objConnectedCall.FramesOutstanding = ComputeLengthL(bytFrame, 36)
                                     ReorderConnectedCalls(objConnectedCall, objConnectedCall.ConnectionId)
+                                    StoreFramesOutstanding(objConnectedCall)
                                     Exit For
                                 End If
                             Next
@@ -986,6 +995,19 @@ Public Class ServerAGWPacket
 
     Private Sub ReorderConnectedCalls(objConnectedCall As Globals.ConnectedCall, intConnectionId As Integer)
         ' maybe not needed
+    End Sub
+
+    Private Sub StoreFramesOutstanding(objConnectedCall As Globals.ConnectedCall)
+
+        Dim strKey As String = objConnectedCall.ConnectionId.ToString
+
+        If cllConnectedCalls.Contains(strKey) Then
+            Dim objStored As Globals.ConnectedCall = cllConnectedCalls.Item(strKey)
+            objStored.FramesOutstanding = objConnectedCall.FramesOutstanding
+            cllConnectedCalls.Remove(strKey)
+            cllConnectedCalls.Add(objStored, strKey)
+        End If
+
     End Sub
 
     Private Function IsDisconnectFrame(bytFrame() As Byte) As Boolean
