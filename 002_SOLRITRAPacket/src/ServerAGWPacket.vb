@@ -553,6 +553,9 @@ Public Class ServerAGWPacket
                     Dim intMaxFrames As Integer = stcPortProperties(objConnectedCall.Port - 1).MaxFrames
                     If intMaxFrames < 4 Then intMaxFrames = 4
                     Do While objConnectedCall.FramesOutstanding < intMaxFrames And objConnectedCall.OutboundQueue.Count > 0
+                        ' A 'd' frame stays at the head of the queue until the link has nothing
+                        ' outstanding.
+                        If IsDisconnectFrame(CType(objConnectedCall.OutboundQueue.Peek, Byte())) AndAlso objConnectedCall.FramesOutstanding <> 0 Then Exit Do
                         Dim bytFrame() As Byte = objConnectedCall.OutboundQueue.Dequeue
                         objConnectedCall.TelnetConnection.SendData(Nothing)
                         ' A 'd' frame is written only when the link has nothing outstanding, and
@@ -570,6 +573,7 @@ Public Class ServerAGWPacket
                             objConnectedCall.FramesOutstanding += 1
                         End If
                     Loop
+                    ReorderConnectedCalls(objConnectedCall, objConnectedCall.ConnectionId)
                 Next
             Catch ex As Exception
                 WriteException("ServerAGWPacket.ProcessOutboundQueue: " & Err.Description, True)
@@ -1099,7 +1103,16 @@ Public Class ServerAGWPacket
         End Try
     End Sub
 
+    ''' <summary>
+    ''' ConnectedCall is a structure, so a changed copy is put back under its key, where it then
+    ''' stands last. A call removed meanwhile is not added again.
+    ''' </summary>
     Private Sub ReorderConnectedCalls(ByVal objConnectedCall As ConnectedCall, ByVal intConnectionId As Integer)
+        SyncLock objConnectedCallsLock
+            If Not cllConnectedCalls.Contains(intConnectionId.ToString) Then Exit Sub
+            cllConnectedCalls.Remove(intConnectionId.ToString)
+            cllConnectedCalls.Add(objConnectedCall, intConnectionId.ToString)
+        End SyncLock
     End Sub
 
     Private Function IsDisconnectFrame(ByVal bytFrame() As Byte) As Boolean

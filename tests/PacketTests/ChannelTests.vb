@@ -156,6 +156,28 @@ Public Class ChannelTests
         End Try
     End Sub
 
+    ' With the relay down the station is told so and then dropped: the disconnect goes out after
+    ' the message, once the engine has nothing outstanding.
+    <Fact>
+    Public Sub AgwpeStationIsToldAndDroppedWhenTheRelayIsDown()
+        objStation = New AgwpeStation
+        objStation.Start(intRadioPort)
+        WriteAgwpeSettings()
+        objINIFile.WriteBoolean("Site Properties", "Use SOLRITRA Relay", True)
+        objINIFile.WriteString("Site Properties", "SOLRITRA Relay", "127.0.0.1")
+        LoadSettings()
+        Dim objPrimaryThread As New PrimaryThread
+        Try
+            Assert.True(objStation.WaitFor("*** N0GW-10 registered", 20000), objStation.Output)
+            objStation.ConnectStation("W1ABC")
+            Assert.True(objStation.WaitFor("*** Unable to connect to SOLRITRA Relay at 127.0.0.1", 20000), objStation.Output)
+            Assert.True(objStation.WaitFor("*** gateway disconnects W1ABC", 10000), objStation.Output)
+        Finally
+            objPrimaryThread.Close()
+            stcSiteProperties.UseSOLRITRARelay = False
+        End Try
+    End Sub
+
     <Fact>
     Public Sub VaraFMStationIsBridgedToTheCMS()
         objStation = New VaraFMStation
