@@ -344,7 +344,7 @@ Public Class ServerKantronics
                                     ' first word after it, so "CONNECTED TO ABC1 VIA XYZ" gives
                                     ' "ABC1".
                                     Dim strOrigin As String = strStatusReply.Substring(12 + strStatusReply.IndexOf("CONNECTED TO")).Trim
-                                    strOrigin.Replace(vbCr, "")
+                                    strOrigin = strOrigin.Replace(vbCr, " ")
                                     If strOrigin.IndexOf(" ") <> -1 Then
                                         strOrigin = strOrigin.Substring(0, strOrigin.IndexOf(" ")).Trim
                                     End If
@@ -383,6 +383,7 @@ Public Class ServerKantronics
                                     If objWL2KInterop.CMSAvailable(False, 6, "") Is Nothing And Not stcSiteProperties.UseSOLRITRARelay Then
                                         'Don't let offline user connect to the telnet server
                                         DisconnectPacketLink(intConnectionId)
+                                        blnPauseTNCPolling = False
                                         Exit Sub
                                     End If
 
@@ -442,6 +443,7 @@ Public Class ServerKantronics
                     End While
                 End While
             Catch ex As Exception
+                blnPauseTNCPolling = False
                 WriteException("[ServerKantronics.DataReceived] " & Err.Description, False)
             End Try
         End While
@@ -776,6 +778,7 @@ Public Class ServerKantronics
             IsCommandMode = False
             Exit Function
         End If
+        ReDim bytSerialInData(-1)
         dttStart = Now
         SerialPortWrite("INT TERMINAL" & vbCr)
         While (GetString(bytSerialInData, 0, -1).IndexOf("cmd:") = -1) _
@@ -790,9 +793,9 @@ Public Class ServerKantronics
     End Function
 
     Private Function IsDisconnectFrame(ByVal bytFrame() As Byte) As Boolean
-        ' Matches by length 6 and byte 4 only, so it must stay in step with the frame built in
+        ' Matches by length 6, byte 1 and byte 4, so it must stay in step with the frame built in
         ' DisconnectPacketLink.
-        If bytFrame.Length = 6 And bytFrame(4) = 68 Then
+        If bytFrame.Length = 6 And bytFrame(1) = 67 And bytFrame(4) = 68 Then
             IsDisconnectFrame = True
             Exit Function
         End If
@@ -1155,8 +1158,8 @@ Public Class ServerKantronics
                         objOutboundQueueAsynch.Enqueue(bytSend)
                         cllConnectedCall.TelnetConnection.SendData(Nothing)     'Wake up sending thread
                         If IsDisconnectFrame(bytSend) = True Then
-                            queMainDisplay.Enqueue(objDisplayData)
                             objDisplayData.ConnectionID = -cllConnectedCall.ConnectionId
+                            queMainDisplay.Enqueue(objDisplayData)
                         End If
                     End If
                 End With
