@@ -289,10 +289,10 @@ Public Class ServerKantronics
                                 If stcPortProperties(intPort - 1).PortEnabled Then
                                     blnPauseTNCPolling = True
                                     ' 12 is the length of CONNECTED TO. The remaining text is
-                                    ' trimmed and cut at its first space to leave the caller's
-                                    ' callsign.
+                                    ' trimmed and cut at its first space or carriage return to
+                                    ' leave the caller's callsign.
                                     strCallsign = strStatusReply.Substring(12 + strStatusReply.IndexOf("CONNECTED TO")).Trim
-                                    strCallsign.Replace(vbCr, "")
+                                    strCallsign = strCallsign.Replace(vbCr, " ")
                                     If strCallsign.IndexOf(" ") <> -1 Then strCallsign = strCallsign.Substring(0, strCallsign.IndexOf(" ")).Trim
                                     ' The receive handler blocks for these two seconds, so no
                                     ' further incoming frames are parsed until the sign-on has
@@ -322,6 +322,7 @@ Public Class ServerKantronics
                                     ' the link is torn down right after the call was registered.
                                     If objWL2KInterop.CMSAvailable(False, 6, "") Is Nothing And Not stcSiteProperties.UseSOLRITRARelay Then
                                         Call DisconnectPacketLink(intConnectionId)
+                                        blnPauseTNCPolling = False
                                         Exit Sub
                                     End If
 
@@ -347,15 +348,15 @@ Public Class ServerKantronics
 
                                     'port locked
                                     strCallsign = strStatusReply.Substring(12 + strStatusReply.IndexOf("CONNECTED TO")).Trim
-                                    strCallsign.Replace(vbCr, "")
+                                    strCallsign = strCallsign.Replace(vbCr, " ")
                                     If strCallsign.IndexOf(" ") <> -1 Then strCallsign = strCallsign.Substring(0, strCallsign.IndexOf(" ")).Trim
                                     ' The refusal names the port's own callsign and number. It is
                                     ' written at once, and after one second a disconnect is
-                                    ' queued.
+                                    ' written.
                                     Dim strMessage As String = stcPortProperties(intPort - 1).Callsign & " cannot accept connections at this time. Port " & intPort.ToString & " is Not enabled"
                                     Call SendImmediateMessage(intPort, strStream, strCallsign, strMessage)
                                     Thread.Sleep(1000)
-                                    Call DisconnectPacketLink(intConnectionId)
+                                    Call SerialPortWrite(New Byte() {192, 67, bytPacket(2), bytPacket(3), 68, 192})
 
                                 End If
 
@@ -385,6 +386,7 @@ Public Class ServerKantronics
                 ' Parsing errors are logged and the outer loop goes on. The failing frame's bytes
                 ' were already removed from bytPartialFrame before dispatch.
                 Call WriteException("[ServerKantronics.DataReceived] " & Err.Description)
+                blnPauseTNCPolling = False
             End Try
 
         Loop
@@ -720,6 +722,8 @@ Public Class ServerKantronics
             Return False
         End If
 
+        ' The first prompt is cleared, so only a reply to this command passes the wait below.
+        ReDim bytSerialInData(-1)
         dttCommandTimeout = Now
         SerialPortWrite("INT TERMINAL" & vbCr)
         Do While GetString(bytSerialInData).IndexOf("cmd:") = -1 And Now.Subtract(dttCommandTimeout).TotalSeconds < 2
@@ -739,7 +743,7 @@ Public Class ServerKantronics
     ''' </summary>
     Private Function IsDisconnectFrame(ByVal bytFrame() As Byte) As Boolean
 
-        If bytFrame.Length = 6 And bytFrame(4) = 68 Then
+        If bytFrame.Length = 6 And bytFrame(1) = 67 And bytFrame(4) = 68 Then
             IsDisconnectFrame = True
         Else
             IsDisconnectFrame = False
