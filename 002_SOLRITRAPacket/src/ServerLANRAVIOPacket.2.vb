@@ -15,6 +15,7 @@ Public Class ServerLANRAVIOPacket
     Private intConnectScriptPtr As Integer = -1 ' -1 = Not in a connect script
     Private bytDataBuffer(-1) As Byte
     Private intTicks As Integer
+    Private blnReleased As Boolean
     ''' <summary>
     ''' Unset entries hold Date.MinValue, so each enabled port beacons at its first check.
     ''' </summary>
@@ -30,7 +31,10 @@ Public Class ServerLANRAVIOPacket
         Dim intLoop As Integer
 
         'stop the poll timer
-        tmrPoll.Enabled = False
+        SyncLock objConnectedCallsLock
+            blnReleased = True
+            tmrPoll.Enabled = False
+        End SyncLock
 
         ' Errors are ignored so the released message is always queued.
         Try
@@ -91,6 +95,7 @@ Public Class ServerLANRAVIOPacket
             ' AutoReset is off, and TimerPollTick turns the timer back on only at its end, so
             ' ticks never overlap.
             tmrPoll.AutoReset = False
+            blnReleased = False
             tmrPoll.Enabled = True
 
             Globals.queTNCEvents.Enqueue("CLEAR")
@@ -316,6 +321,8 @@ Public Class ServerLANRAVIOPacket
         End Try
 
 
+        SyncLock objConnectedCallsLock
+        Try
         For Each objCurrentConnectedCall In cllConnectedCalls
 
             While objCurrentConnectedCall.TelnetConnection.queServer.Count > 0
@@ -370,6 +377,10 @@ Public Class ServerLANRAVIOPacket
             End While
 
         Next objCurrentConnectedCall
+        Catch
+            Logs.WriteException("[ServerLANRAVIOPacket.TimerPollTick]  " & Err.Description, True)
+        End Try
+        End SyncLock
 
         ProcessOutboundQueue()
 
@@ -397,7 +408,9 @@ Public Class ServerLANRAVIOPacket
         End Try
 
         ' Re-enabling last starts the next 500 ms only after this whole pass has run.
-        tmrPoll.Enabled = True
+        SyncLock objConnectedCallsLock
+            If Not blnReleased Then tmrPoll.Enabled = True
+        End SyncLock
 
     End Sub
 
@@ -815,7 +828,7 @@ Public Class ServerLANRAVIOPacket
                     Catch
 
                     End Try
-                    objTimeout.ConnectionID = -objConnectedCall.ConnectionId
+                    objWaiting.ConnectionID = -objConnectedCall.ConnectionId
                     Globals.queMainDisplay.Enqueue(objWaiting)
                     Globals.queMainDisplay.Enqueue(objWaiting) 'This one will reset to Waiting
                 End If
