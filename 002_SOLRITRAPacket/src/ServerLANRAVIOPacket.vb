@@ -280,6 +280,7 @@ Public Class ServerLANRAVIOPacket
         Dim objConnectedCall As ConnectedCall
 
         If blnLoggedIn Then
+            SyncLock objConnectedCallsLock
             If cllConnectedCalls.Contains(intConnectionId.ToString) Then
                 Try
                     objConnectedCall = cllConnectedCalls.Item(intConnectionId.ToString)
@@ -299,6 +300,7 @@ Public Class ServerLANRAVIOPacket
                 End SyncLock
 
             End If
+            End SyncLock
         End If
 
     End Sub
@@ -388,6 +390,8 @@ Public Class ServerLANRAVIOPacket
         Catch
         End Try
 
+        ' An error here is logged, so the timer is still re-armed at the end of the tick.
+        Try
         For Each objConnectedCall In GetConnectedCallsSnapshot()
 
             ' Items carrying data are chunked into the outbound queue. Empty items are pure state
@@ -440,6 +444,9 @@ Public Class ServerLANRAVIOPacket
             End While
 
         Next
+        Catch
+            Logs.WriteException("[ServerLANRAVIOPacket.TimerPollTick] " & Err.Description, True)
+        End Try
 
         ProcessOutboundQueue()
 
