@@ -25,8 +25,8 @@ Public Class ServerTNCKiss
   Private bytPTCExitHost As Byte() = {&HAA, &HAA, &H1F, &HC1, &H5, Asc("J"c), Asc("H"c), Asc("O"c), Asc("S"c), Asc("T"c), Asc("0"c), Asc("T"c), &HFA}
   Private bytKenwoodExitConv As Byte() = {&H3, &H3, &H3}
 
-  Private tncConQ As New Queue
-  Private tncDataQ As New Queue
+  Private tncConQ As Queue = Queue.Synchronized(New Queue)
+  Private tncDataQ As Queue = Queue.Synchronized(New Queue)
 
   Private blnBeacon As Boolean = False
   Private blnInScript As Boolean
@@ -247,6 +247,9 @@ Public Class ServerTNCKiss
 
   Public Sub Release() Implements ITNCDriver.Release
 
+    blnStopPolling = True
+    tmrPoll.Enabled = False
+
     SyncLock objCOMLock
 
       Try
@@ -287,7 +290,7 @@ Public Class ServerTNCKiss
       Catch ex As Exception
         Logs.WriteException("[ServerTNCKissInterface.Release]: " + ex.ToString, True)
       End Try
-      ' OnPoll does not take objCOMLock and only tests this flag, which is set after everything is
+      ' OnPoll takes objCOMLock and tests this flag, which was already set before anything was
       ' closed.
       blnStopPolling = True
       blnClosed = True
@@ -325,8 +328,8 @@ Public Class ServerTNCKiss
           objConnect(intConnTblPtr).objConnectedCall.TelnetConnection = Nothing
         End If
 
+        If objConnect(intConnTblPtr).isConnected AndAlso intConnectionCount > 0 Then intConnectionCount -= 1
         objConnect(intConnTblPtr).isConnected = False
-        If intConnectionCount > 0 Then intConnectionCount -= 1
 
         If Not objConnect(intConnTblPtr).tncConnection Is Nothing Then
           If objConnect(intConnTblPtr).tncConnection.isConnected Then
@@ -384,6 +387,8 @@ Public Class ServerTNCKiss
     ' An exception before that point, or the blnStopPolling exit, leaves polling stopped.
     tmrPoll.Enabled = False
 
+    SyncLock objCOMLock
+
     If blnStopPolling Then
       Exit Sub
 
@@ -438,8 +443,8 @@ Public Class ServerTNCKiss
 
     For cntConn As Integer = 0 To objConnect.Length - 1
 
-      ' The scan stops at the first empty slot, so no slot after it is checked for keepalive.
-      If objConnect(cntConn) Is Nothing Then Exit For
+      ' Empty slots belong to disabled ports and are skipped; later slots are still checked.
+      If objConnect(cntConn) Is Nothing Then Continue For
 
       Try
         If objConnect(cntConn).isConnected Then
@@ -464,6 +469,8 @@ Public Class ServerTNCKiss
     ' Reached only after every queue has been drained, so the next tick starts 100 ms after this
     ' poll finishes, not 100 ms after it started.
     tmrPoll.Enabled = True
+
+    End SyncLock
 
   End Sub
 
@@ -605,9 +612,10 @@ Public Class ServerTNCKiss
 
             Try
               DisplayProtocolEvents(bytData, intTelnetPort, "X")
-              ' A failed forward is swallowed, and that chunk is not passed to the server.
+              ' A failed forward is logged, and that chunk is not passed to the server.
               objConnect(intConnectionIndex).objConnectedCall.TelnetConnection.SendData(bytData)
-            Catch
+            Catch ex As Exception
+              Logs.WriteException("[ServerTNCKissInterface.DataCheck] " + ex.Message, True)
             End Try
 
           End If
