@@ -28,11 +28,11 @@ Public Class ServerTNCKiss
     ''' Filled by ConnectionEventHandler and drained by ConnectionCheck on each poll, so connection
     ''' state changes are handled on the poll path rather than inside the library's callback.
     ''' </summary>
-    Private tncConQ As New Queue
+    Private tncConQ As Queue = Queue.Synchronized(New Queue)
     ''' <summary>
     ''' Filled by IndicationEventHandler and drained by DataCheck on each poll.
     ''' </summary>
-    Private tncDataQ As New Queue
+    Private tncDataQ As Queue = Queue.Synchronized(New Queue)
     Private blnBeacon As Boolean = False
     Private blnInScript As Boolean
     Private blnClosed As Boolean
@@ -374,10 +374,10 @@ Public Class ServerTNCKiss
         End If
         ' From here on the slot is always reset, and the radio link is dropped without waiting,
         ' even when the slot was not marked connected.
-        objConnect(i).isConnected = False
-        If intConnectionCount > 0 Then
+        If objConnect(i).isConnected AndAlso intConnectionCount > 0 Then
             intConnectionCount -= 1
         End If
+        objConnect(i).isConnected = False
         If objConnect(i).tncConnection IsNot Nothing Then
             If objConnect(i).tncConnection.isConnected Then
                 objConnect(i).tncConnection.DisconnectNoWait()
@@ -433,6 +433,10 @@ Public Class ServerTNCKiss
         tmr.Enabled = False
         If blnStopPolling Then Return
 
+        ' Release takes the same lock, so it waits for a poll in progress.
+        SyncLock objCOMLock
+        If blnStopPolling Then Return
+
         ' Connection events are handled before data events, so a slot is marked connected and has
         ' its telnet session before any data for it is relayed.
         ConnectionCheck()
@@ -442,9 +446,11 @@ Public Class ServerTNCKiss
         ' Drains what each telnet session has sent back. The item's ConnectionID minus 10 gives
         ' the slot index.
         For intCnt As Integer = 0 To objConnect.Length - 1
-            If objConnect(intCnt) Is Nothing OrElse objConnect(intCnt).objConnectedCall.TelnetConnection Is Nothing Then Continue For
-            While objConnect(intCnt).objConnectedCall.TelnetConnection.queServer.Count > 0
-                Dim objData As TelnetData = CType(objConnect(intCnt).objConnectedCall.TelnetConnection.queServer.Dequeue(), TelnetData)
+            If objConnect(intCnt) Is Nothing Then Continue For
+            Dim objTelnet As TelnetConnection = objConnect(intCnt).objConnectedCall.TelnetConnection
+            If objTelnet Is Nothing Then Continue For
+            While objTelnet.queServer.Count > 0
+                Dim objData As TelnetData = CType(objTelnet.queServer.Dequeue(), TelnetData)
                 objTelnetData = objData
                 Dim intConnIndex As Integer = objTelnetData.ConnectionID - 10
                 If objTelnetData.Data.Length > 0 Then
@@ -478,10 +484,10 @@ Public Class ServerTNCKiss
             End While
         Next
 
-        ' Keepalive pass. This loop stops at the first empty slot, and an exception on one slot
+        ' Keepalive pass. This loop skips empty slots, and an exception on one slot
         ' moves on to the next.
         For intCnt As Integer = 0 To objConnect.Length - 1
-            If objConnect(intCnt) Is Nothing Then Exit For
+            If objConnect(intCnt) Is Nothing Then Continue For
             Try
                 If objConnect(intCnt).isConnected AndAlso objConnect(intCnt).objConnectedCall.TelnetConnection IsNot Nothing Then
                     ' A keepalive is sent only when the session's last channel event is over 3
@@ -499,6 +505,8 @@ Public Class ServerTNCKiss
                 Continue For
             End Try
         Next
+
+        End SyncLock
 
         ' Re-arms only if no stop was requested and this timer is still current, which keeps the
         ' poll running as a chain of one-shot timers.
@@ -600,8 +608,8 @@ Public Class ServerTNCKiss
                     'thrown if more data arrives while reading.
                     Do
                         ' RecvAsBuf is read until it returns an empty buffer. A failure while
-                        ' relaying one buffer skips to the loop test, so reading goes on while
-                        ' data keeps arriving.
+                        ' relaying one buffer is logged and skips to the loop test, so reading
+                        ' goes on while data keeps arriving.
                         data = objConnect(intConnIndex).tncConnection.RecvAsBuf(False)
                         If data.Length > 0 Then
                             Try
@@ -610,6 +618,7 @@ Public Class ServerTNCKiss
                                 DisplayProtocolEvents(data, intConnectionID, "X")
                                 objConnect(intConnIndex).objConnectedCall.TelnetConnection.SendData(data)
                             Catch
+                                WriteException("[ServerTNCKissInterface.DataCheck] " & Err.Description, True)
                                 Continue Do
                             End Try
                         End If
