@@ -658,7 +658,7 @@ Public Class ServerTimewave
                 Loop
 
             Catch
-
+                Logs.WriteException("[ServerTimewave.objSerial_DataReceived] " & Err.Description, True)
             End Try
 
         End If
@@ -682,6 +682,7 @@ Public Class ServerTimewave
             Dim colData As Globals.TelnetData
             Dim objConnectedCall As Globals.ConnectedCall
 
+            SyncLock objConnectedCallsLock
             For Each objConnectedCall In cllConnectedCalls
 
                 While objConnectedCall.TelnetConnection.queServer.Count > 0
@@ -723,6 +724,7 @@ Public Class ServerTimewave
                     End If
                 End While
             Next objConnectedCall
+            End SyncLock
 
             ' Process each connected link's outbound data:
 
