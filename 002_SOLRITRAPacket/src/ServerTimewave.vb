@@ -168,7 +168,7 @@ Public Class ServerTimewave
 
         Dim intSaveLength As Integer = UBound(Buffer) + 1
 
-        ReDim Preserve Buffer(0 To UBound(Buffer) + 1 + UBound(Incoming) + 1)
+        ReDim Preserve Buffer(0 To UBound(Buffer) + UBound(Incoming) + 1)
 
         Array.Copy(Incoming, 0, Buffer, intSaveLength, UBound(Incoming) + 1)
 
@@ -1069,10 +1069,12 @@ Public Class ServerTimewave
             Next
 
             'Save the final partial packet
-            ReDim Preserve bytPacket(0 To intPacketPtr - 1)
+            If intPacketPtr > 0 Then
+                ReDim Preserve bytPacket(0 To intPacketPtr - 1)
 
-            'Packet for tmrPoll to send
-            MakeHostPacket(bytPacket, objConnectedCall, intConnectionId)
+                'Packet for tmrPoll to send
+                MakeHostPacket(bytPacket, objConnectedCall, intConnectionId)
+            End If
 
         Catch ex As Exception
             WriteException("[ServerTimewave.PacketDataToSend]  " & Err.ToString, True)
