@@ -180,6 +180,8 @@ Public Class ServerVaraFM
         ' This is set before the sockets are closed. The disconnect and error handlers check it,
         ' so closing them here does not request a server restart.
         blnStoppingVaraTNC = True
+        blnStopPolling = True
+        tmrPoll.Enabled = False
 
         queTNCEvents.Enqueue("GClosing connection to Vara FM TNC.")
         queTCPEvents.Enqueue("GClosing connection to Vara FM TNC.")
@@ -254,7 +256,7 @@ Public Class ServerVaraFM
 
         ' ============ Force disconnection of active connection ========
 
-        If Not IsNothing(objConnectedCall) And objConnectedCall.TelnetConnection IsNot Nothing Then
+        If Not IsNothing(objConnectedCall) AndAlso objConnectedCall.TelnetConnection IsNot Nothing Then
             objConnectedCall.TelnetConnection.SysopDisconnect()
         End If
 
@@ -559,8 +561,9 @@ Public Class ServerVaraFM
 
     Private Sub OnDisconnected()
 
-        ' This assumes a session exists, because "C" is queued only when the modem reports
-        ' DISCONNECTED.
+        ' "C" is queued whenever the modem reports DISCONNECTED, which may come with no open
+        ' session.
+        If objConnectedCall Is Nothing OrElse objConnectedCall.TelnetConnection Is Nothing Then Exit Sub
         objConnectedCall.TelnetConnection.Close()
         objConnectedCall.TelnetConnection = Nothing
         objConnectedCall.ConnectionId = -1
@@ -600,6 +603,7 @@ Public Class ServerVaraFM
 
         VaraTrace("Process input: " & ByteArrayToString(bytData))
 
+        If objConnectedCall Is Nothing OrElse objConnectedCall.TelnetConnection Is Nothing Then Exit Sub
         objConnectedCall.TelnetConnection.SendData(bytData)
 
     End Sub
