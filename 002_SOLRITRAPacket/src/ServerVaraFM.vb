@@ -464,7 +464,7 @@ Public Class ServerVaraFM
     ''' Forwards the disconnect to the telnet session of the single current call.
     ''' </summary>
     Public Sub SysopDisconnect(intPort As Integer, strStream As String) Implements ITNCDriver.SysopDisconnect
-        If Not IsNothing(objConnectedCall) And Not objConnectedCall.TelnetConnection Is Nothing Then objConnectedCall.TelnetConnection.SysopDisconnect()
+        If Not IsNothing(objConnectedCall) AndAlso Not objConnectedCall.TelnetConnection Is Nothing Then objConnectedCall.TelnetConnection.SysopDisconnect()
     End Sub
 
     Private Function OpenCommandPort() As Boolean
