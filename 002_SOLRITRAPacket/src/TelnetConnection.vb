@@ -57,8 +57,8 @@ Public Class TelnetConnection
     Private strConnectionId As String
     Private strConnectedCall As String ' Callsign of the third party connected to our telnet client port
     ''' <summary>
-    ''' Holds received text while signing in; it is cleared after each SignInLine pass and when a
-    ''' new link starts.
+    ''' Holds received text while signing in; after each SignInLine pass it keeps only an
+    ''' unterminated line during GatewayLogin, and it is cleared when a new link starts.
     ''' </summary>
     Private strLoginBuffer As String = ""
     Private blnConnectedToTelnetServer As Boolean
@@ -738,9 +738,10 @@ Public Class TelnetConnection
         TCPDataInEvents(bytData)
         IoTrace("From CMS", ByteArrayToString(bytData))
         If enmState = ELinkStates.Connected Then ' Send to TNC driver since the connection is established
-            stcTelnetData.Data = bytData
-            stcTelnetData.State = enmState
-            queServer.Enqueue(stcTelnetData)
+            Dim stcRecord As TelnetData = stcTelnetData
+            stcRecord.Data = bytData
+            stcRecord.State = ELinkStates.Connected
+            queServer.Enqueue(stcRecord)
             Exit Sub
         End If
         ' Written as a subtraction so the limit check never needs the combined length: for
@@ -752,10 +753,16 @@ Public Class TelnetConnection
             Exit Sub
         End If
         strLoginBuffer &= strData ' Handle case when Cramer MD5 response line >1 packet
-        ' The buffer is cleared after each pass, so a prompt split across two blocks is seen as
-        ' two separate lines.
+        ' During GatewayLogin any text after the last CR is kept for the next block, so a
+        ' challenge line split across two blocks is joined before it is parsed.
+        Dim strPending As String = ""
+        If enmState = ELinkStates.GatewayLogin Then
+            Dim intLastCr As Integer = strLoginBuffer.LastIndexOf(CChar(vbCr))
+            strPending = strLoginBuffer.Substring(intLastCr + 1)
+            strLoginBuffer = strLoginBuffer.Substring(0, intLastCr + 1)
+        End If
         SignInLine(strLoginBuffer) 'Process login call, password, & secured MD5 strings sent by Telnet server
-        strLoginBuffer = "" 'This is OK since all login requests are passed back in a single packet (except MD5 response)
+        strLoginBuffer = strPending 'All other login requests are passed back in a single packet (except MD5 response)
 
     End Sub
 
