@@ -55,6 +55,45 @@ Public Class VaraFMSetup
     End Sub
 
     Private Sub btnUpdate_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
+        ' This check runs even when the channel is disabled, and an empty path fails it. No global
+        ' has been changed when this exits.
+        If Not System.IO.File.Exists(txtVaraProgram.Text.Trim) Then
+            MsgBox("File does not exist: " & txtVaraProgram.Text.Trim)
+            txtVaraProgram.Focus()
+            Exit Sub
+        End If
+
+        ' The 80-character limit is checked before trimming.
+        If (txtSignOn.Text.Length > 80) Then
+            MsgBox("Sign on message must be 80 characters or less..")
+            txtSignOn.Focus()
+            Exit Sub
+        End If
+
+        If ((txtSignOn.Text.IndexOf("[") <> -1) Or (txtSignOn.Text.IndexOf("]") <> -1) _
+            Or (txtSignOn.Text.IndexOf(">") <> -1)) Then
+            MsgBox("The sign on message cannot contain the characters ""["" or ""]"" or "">""")
+            txtSignOn.Focus()
+            Exit Sub
+        End If
+
+        Dim dblCheck As Double
+        If Not Double.TryParse("0" & txtAntHgt.Text.Trim, Globalization.NumberStyles.AllowDecimalPoint, Globalization.NumberFormatInfo.CurrentInfo, dblCheck) Then
+            MsgBox("Invalid value specified for antenna height")
+            txtAntHgt.Focus()
+            Exit Sub
+        End If
+        If Not Double.TryParse("0" & txtFreq.Text.Trim, Globalization.NumberStyles.AllowDecimalPoint, Globalization.NumberFormatInfo.CurrentInfo, dblCheck) Then
+            MsgBox("Invalid value specified for frequency")
+            txtFreq.Focus()
+            Exit Sub
+        End If
+        If Not Double.TryParse("0" & txtPwr.Text.Trim, Globalization.NumberStyles.AllowDecimalPoint, Globalization.NumberFormatInfo.CurrentInfo, dblCheck) Then
+            MsgBox("Invalid value specified for power")
+            txtPwr.Focus()
+            Exit Sub
+        End If
+
         Globals.strVaraTNCAddress = txtTNCAddress.Text.Trim
         Try
             ' The spinner limits the command port to 2000–32000, so the data port can be at most
@@ -83,31 +122,9 @@ Public Class VaraFMSetup
 
         Globals.strVaraProgramFile = txtVaraProgram.Text.Trim
 
-        ' This check runs even when the channel is disabled, and an empty path fails it. Globals
-        ' set above keep their new values when this exits.
-        If Not System.IO.File.Exists(Globals.strVaraProgramFile) Then
-            MsgBox("File does not exist: " & Globals.strVaraProgramFile)
-            txtVaraProgram.Focus()
-            Exit Sub
-        End If
-
         Globals.blnLaunchVaraFM = chkLaunchVaraFM.Checked
 
         Globals.strVaraSignOn = txtSignOn.Text.Trim
-
-        ' The 80-character limit is checked before trimming.
-        If (txtSignOn.Text.Length > 80) Then
-            MsgBox("Sign on message must be 80 characters or less..")
-            txtSignOn.Focus()
-            Exit Sub
-        End If
-
-        If ((txtSignOn.Text.IndexOf("[") <> -1) Or (txtSignOn.Text.IndexOf("]") <> -1) _
-            Or (txtSignOn.Text.IndexOf(">") <> -1)) Then
-            MsgBox("The sign on message cannot contain the characters ""["" or ""]"" or "">""")
-            txtSignOn.Focus()
-            Exit Sub
-        End If
 
         Call objINIFile.WriteBoolean("Vara FM TNC", "Enable Vara FM", Globals.blnEnableVaraFM)
         Call objINIFile.WriteString("Vara FM TNC", "Vara Program File", Globals.strVaraProgramFile)
