@@ -17,6 +17,7 @@ Public Class PrimaryThread
     ''' </summary>
     Private dttLastStatSave As Date 'Keeps track of the last stat save
     Private dttLastServerStart As Date = Now 'Used to prevent too-frequent attempts to start the server
+    Private objStatsLock As New Object
 
     ''' <summary>
     ''' Returns early, without a server thread, when a TNC type is configured but no port is
@@ -165,6 +166,8 @@ Public Class PrimaryThread
     ''' that log already exists, and then every counter is zeroed.
     ''' </summary>
     Private Sub ProcessStats()
+        ' Close runs this on another thread than the server loop, so the two take turns.
+        SyncLock objStatsLock
         'Archive otoday stats file into ytoday
         Try
             ' Exit Sub here skips the dttLastStatSave update below, so with no ports the hourly
@@ -198,6 +201,7 @@ Public Class PrimaryThread
             WriteException("[PrimaryThread.ProcessStats] " & Err.Description, True)
         End Try
         dttLastStatSave = Now
+        End SyncLock
     End Sub
 
     ''' <summary>
