@@ -236,9 +236,11 @@ Public Class SOLRITRAPacketProperties
             If objSiteProperties.BaseCall <> strOldCallsign Then
                 ' Re-registration runs only when an internet connection is reported. Otherwise it
                 ' is skipped, and strOldCallsign stays unchanged, so the next save sees the same
-                ' difference and tries again.
+                ' difference and tries again. After a move the new callsign becomes the old one.
                 If objWL2KInterop.HaveInternetConnection("UpdateSiteProperties", False) Then
                     ChangedCallsign(strOldCallsign, strOldPassword)
+                    strOldCallsign = objSiteProperties.BaseCall
+                    strOldPassword = objSiteProperties.Password
                 End If
             End If
 
