@@ -1027,14 +1027,14 @@ Public Class ServerTimewave
                     ' from space to tilde are shown; other parts are skipped, which keeps binary
                     ' data off the monitor.
                     If Not strPart = "" And strPart.Length < 80 Then
-                        Dim strGripe As Boolean = False
+                        Dim blnUnprintable As Boolean = False
                         For Each c As Char In strPart
                             If (c > "~"c Or c < " "c) And Not c = ControlChars.Cr Then
-                                strGripe = True
+                                blnUnprintable = True
                                 Exit For
                             End If
                         Next
-                        If Not strGripe Then
+                        If Not blnUnprintable Then
                             queTNCEvents.Enqueue("B[" & intConnectionId.ToString & "] " & strPart)
                             ProcessLoginErrors(strPart, intConnectionId)
                         End If
@@ -1128,14 +1128,14 @@ Public Class ServerTimewave
                     For Each strPart In strParts
                         If Not strPart = "" And strPart.Length < 80 Then
 
-                            Dim strGripe As Boolean = False
+                            Dim blnUnprintable As Boolean = False
                             For Each c As Char In strPart
                                 If (c > "~"c Or c < " "c) And Not c = ControlChars.Cr Then
-                                    strGripe = True
+                                    blnUnprintable = True
                                     Exit For
                                 End If
                             Next
-                            If Not strGripe Then queTNCEvents.Enqueue("X[" & intConnectionId.ToString & "] " & strPart)
+                            If Not blnUnprintable Then queTNCEvents.Enqueue("X[" & intConnectionId.ToString & "] " & strPart)
 
                         End If
                     Next
