@@ -555,7 +555,7 @@ Public Class ServerAGWPacket
                     Do While objConnectedCall.FramesOutstanding < intMaxFrames And objConnectedCall.OutboundQueue.Count > 0
                         ' A 'd' frame stays at the head of the queue until the link has nothing
                         ' outstanding.
-                        If IsDisconnectFrame(CType(objConnectedCall.OutboundQueue.Peek, Byte())) AndAlso objConnectedCall.FramesOutstanding <> 0 Then Exit Do
+                        If IsDisconnectFrame(objConnectedCall.OutboundQueue.Peek) AndAlso objConnectedCall.FramesOutstanding <> 0 Then Exit Do
                         Dim bytFrame() As Byte = objConnectedCall.OutboundQueue.Dequeue
                         objConnectedCall.TelnetConnection.SendData(Nothing)
                         ' A 'd' frame is written only when the link has nothing outstanding, and
