@@ -797,7 +797,7 @@ Public Class DialogAGWPEPacket
         Try
             ' An upper bound of 545 gives 546 bytes, a 36-byte header plus the 510-byte payload
             ' whose length is written below.
-            Dim bytData(509 + 36) As Byte
+            Dim bytData(509 + intAGWHeaderLength) As Byte
             Dim enc As ASCIIEncoding = New ASCIIEncoding
 
             enc.GetBytes("P", 0, 1, bytData, 4)
