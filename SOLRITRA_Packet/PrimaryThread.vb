@@ -168,39 +168,39 @@ Public Class PrimaryThread
     Private Sub ProcessStats()
         ' Close runs this on another thread than the server loop, so the two take turns.
         SyncLock objStatsLock
-        'Archive otoday stats file into ytoday
-        Try
-            ' Exit Sub here skips the dttLastStatSave update below, so with no ports the hourly
-            ' test in ServerThread passes again on every pass.
-            If stcPortProperties.Length < 1 Then Exit Sub
-            If stcPortProperties(0).StatSaveDate <> Format(Date.UtcNow, "yyyyMMdd") Then
-                'Write the stats to the log file 
-                If System.IO.File.Exists(strLogDirectory & Application.ProductName & " " & stcPortProperties(0).StatSaveDate & ".log") = True Then
-                    Using objWriter As New IO.StreamWriter(strLogDirectory & Application.ProductName & " " & stcPortProperties(0).StatSaveDate & ".log", True)
-                        For intPtr As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
-                            objWriter.Write(TimestampEx() & " Daily connects for port " & (intPtr + 1).ToString & " = " & stcPortProperties(intPtr).ConnectsDay.ToString & vbCrLf)
-                        Next
-                    End Using
+            'Archive otoday stats file into ytoday
+            Try
+                ' Exit Sub here skips the dttLastStatSave update below, so with no ports the hourly
+                ' test in ServerThread passes again on every pass.
+                If stcPortProperties.Length < 1 Then Exit Sub
+                If stcPortProperties(0).StatSaveDate <> Format(Date.UtcNow, "yyyyMMdd") Then
+                    'Write the stats to the log file 
+                    If System.IO.File.Exists(strLogDirectory & Application.ProductName & " " & stcPortProperties(0).StatSaveDate & ".log") = True Then
+                        Using objWriter As New IO.StreamWriter(strLogDirectory & Application.ProductName & " " & stcPortProperties(0).StatSaveDate & ".log", True)
+                            For intPtr As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
+                                objWriter.Write(TimestampEx() & " Daily connects for port " & (intPtr + 1).ToString & " = " & stcPortProperties(intPtr).ConnectsDay.ToString & vbCrLf)
+                            Next
+                        End Using
+                    End If
+                    'Reset the daily stats
+                    For intPtr As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
+                        stcPortProperties(intPtr).ConnectsDay = 0
+                    Next
                 End If
-                'Reset the daily stats
-                For intPtr As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
-                    stcPortProperties(intPtr).ConnectsDay = 0
+                'Write port properties (including stats) to the database.  Since it is a dictionary, 
+                'if it is multiple ports just keep overwriting it.
+                For intPort As Integer = 0 To stcPortProperties.Length - 1
+                    ' Ports with no callsign keep their old StatSaveDate and are not saved.
+                    If stcPortProperties(intPort).Callsign Is Nothing Then Continue For
+                    If stcPortProperties(intPort).Callsign = "" Then Continue For
+                    stcPortProperties(intPort).StatSaveDate = Format(Date.UtcNow, "yyyyMMdd")
+                    ' Port numbers passed to the store are 1-based while the array is 0-based.
+                    objSOLRITRAPacketProperties.UpdatePortProperties(stcPortProperties(intPort), intPort + 1)
                 Next
-            End If
-            'Write port properties (including stats) to the database.  Since it is a dictionary, 
-            'if it is multiple ports just keep overwriting it.
-            For intPort As Integer = 0 To stcPortProperties.Length - 1
-                ' Ports with no callsign keep their old StatSaveDate and are not saved.
-                If stcPortProperties(intPort).Callsign Is Nothing Then Continue For
-                If stcPortProperties(intPort).Callsign = "" Then Continue For
-                stcPortProperties(intPort).StatSaveDate = Format(Date.UtcNow, "yyyyMMdd")
-                ' Port numbers passed to the store are 1-based while the array is 0-based.
-                objSOLRITRAPacketProperties.UpdatePortProperties(stcPortProperties(intPort), intPort + 1)
-            Next
-        Catch
-            WriteException("[PrimaryThread.ProcessStats] " & Err.Description, True)
-        End Try
-        dttLastStatSave = Now
+            Catch
+                WriteException("[PrimaryThread.ProcessStats] " & Err.Description, True)
+            End Try
+            dttLastStatSave = Now
         End SyncLock
     End Sub
 

@@ -281,25 +281,25 @@ Public Class ServerLANRAVIOPacket
 
         If blnLoggedIn Then
             SyncLock objConnectedCallsLock
-            If cllConnectedCalls.Contains(intConnectionId.ToString) Then
-                Try
-                    objConnectedCall = cllConnectedCalls.Item(intConnectionId.ToString)
-                Catch
-                    Exit Sub
-                End Try
-
-                ' Signal LANRAVIO dispatcher to disconnect 
-
-                objConnectedCall.OutboundQueue.Enqueue("")
-
-                SyncLock objConnectedCallsLock
+                If cllConnectedCalls.Contains(intConnectionId.ToString) Then
                     Try
-                        ReorderConnectedCalls(objConnectedCall, intConnectionId)
+                        objConnectedCall = cllConnectedCalls.Item(intConnectionId.ToString)
                     Catch
+                        Exit Sub
                     End Try
-                End SyncLock
 
-            End If
+                    ' Signal LANRAVIO dispatcher to disconnect 
+
+                    objConnectedCall.OutboundQueue.Enqueue("")
+
+                    SyncLock objConnectedCallsLock
+                        Try
+                            ReorderConnectedCalls(objConnectedCall, intConnectionId)
+                        Catch
+                        End Try
+                    End SyncLock
+
+                End If
             End SyncLock
         End If
 
@@ -392,58 +392,58 @@ Public Class ServerLANRAVIOPacket
 
         ' An error here is logged, so the timer is still re-armed at the end of the tick.
         Try
-        For Each objConnectedCall In GetConnectedCallsSnapshot()
+            For Each objConnectedCall In GetConnectedCallsSnapshot()
 
-            ' Items carrying data are chunked into the outbound queue. Empty items are pure state
-            ' changes: Connected updates the display and Disconnect queues the marker.
-            While objConnectedCall.TelnetConnection.queServer.Count > 0
+                ' Items carrying data are chunked into the outbound queue. Empty items are pure state
+                ' changes: Connected updates the display and Disconnect queues the marker.
+                While objConnectedCall.TelnetConnection.queServer.Count > 0
 
-                Dim objTelnetData As TelnetData = CType(objConnectedCall.TelnetConnection.queServer.Dequeue, TelnetData)
+                    Dim objTelnetData As TelnetData = CType(objConnectedCall.TelnetConnection.queServer.Dequeue, TelnetData)
 
-                If objTelnetData.Data.Length > 0 Then
+                    If objTelnetData.Data.Length > 0 Then
 
-                    SyncLock objConnectedCallsLock
-                        ' GetStringTransparent yields one character per byte, so
-                        ' PacketDataToSend's chunk lengths count bytes.
-                        PacketDataToSend(GetStringTransparent(objTelnetData.Data), objTelnetData.ConnectionID)
-                    End SyncLock
+                        SyncLock objConnectedCallsLock
+                            ' GetStringTransparent yields one character per byte, so
+                            ' PacketDataToSend's chunk lengths count bytes.
+                            PacketDataToSend(GetStringTransparent(objTelnetData.Data), objTelnetData.ConnectionID)
+                        End SyncLock
 
-                    ' Data arriving with a Disconnect state is queued first, so the disconnect
-                    ' marker lands behind it.
-                    If objTelnetData.State = ELinkStates.Disconnect Then
-                        DisconnectPacketLink(objTelnetData.ConnectionID)
-                    End If
-                Else
-                    Dim objDisplayData As DisplayData
-
-                    objDisplayData.ConnectionID = objTelnetData.ConnectionID
-
-                    Select Case objTelnetData.State
-
-                        Case ELinkStates.Connected
-
-                            Dim objNewCall As New ConnectedCall
-
-                            Try
-                                objNewCall = cllConnectedCalls.Item(objTelnetData.ConnectionID.ToString)
-                                objDisplayData.Callsign = objNewCall.Callsign
-                            Catch
-                                ' A call already removed by a disconnect is skipped rather than
-                                ' shown as connected.
-                                Continue While
-                            End Try
-
-                            objDisplayData.TelnetServer = objTelnetData.TelnetServer
-                            objDisplayData.StartTime = Date.UtcNow
-                            queMainDisplay.Enqueue(objDisplayData)
-                            Logs.IoTrace("", "New LANRAVIO connection From " & objNewCall.Callsign)
-                        Case ELinkStates.Disconnect
+                        ' Data arriving with a Disconnect state is queued first, so the disconnect
+                        ' marker lands behind it.
+                        If objTelnetData.State = ELinkStates.Disconnect Then
                             DisconnectPacketLink(objTelnetData.ConnectionID)
-                    End Select
-                End If
-            End While
+                        End If
+                    Else
+                        Dim objDisplayData As DisplayData
 
-        Next
+                        objDisplayData.ConnectionID = objTelnetData.ConnectionID
+
+                        Select Case objTelnetData.State
+
+                            Case ELinkStates.Connected
+
+                                Dim objNewCall As New ConnectedCall
+
+                                Try
+                                    objNewCall = cllConnectedCalls.Item(objTelnetData.ConnectionID.ToString)
+                                    objDisplayData.Callsign = objNewCall.Callsign
+                                Catch
+                                    ' A call already removed by a disconnect is skipped rather than
+                                    ' shown as connected.
+                                    Continue While
+                                End Try
+
+                                objDisplayData.TelnetServer = objTelnetData.TelnetServer
+                                objDisplayData.StartTime = Date.UtcNow
+                                queMainDisplay.Enqueue(objDisplayData)
+                                Logs.IoTrace("", "New LANRAVIO connection From " & objNewCall.Callsign)
+                            Case ELinkStates.Disconnect
+                                DisconnectPacketLink(objTelnetData.ConnectionID)
+                        End Select
+                    End If
+                End While
+
+            Next
         Catch
             Logs.WriteException("[ServerLANRAVIOPacket.TimerPollTick] " & Err.Description, True)
         End Try

@@ -435,76 +435,76 @@ Public Class ServerTNCKiss
 
         ' Release takes the same lock, so it waits for a poll in progress.
         SyncLock objCOMLock
-        If blnStopPolling Then Return
+            If blnStopPolling Then Return
 
-        ' Connection events are handled before data events, so a slot is marked connected and has
-        ' its telnet session before any data for it is relayed.
-        ConnectionCheck()
-        DataCheck()
+            ' Connection events are handled before data events, so a slot is marked connected and has
+            ' its telnet session before any data for it is relayed.
+            ConnectionCheck()
+            DataCheck()
 
-        Dim objTelnetData As TelnetData
-        ' Drains what each telnet session has sent back. The item's ConnectionID minus 10 gives
-        ' the slot index.
-        For intCnt As Integer = 0 To objConnect.Length - 1
-            If objConnect(intCnt) Is Nothing Then Continue For
-            Dim objTelnet As TelnetConnection = objConnect(intCnt).objConnectedCall.TelnetConnection
-            If objTelnet Is Nothing Then Continue For
-            While objTelnet.queServer.Count > 0
-                Dim objData As TelnetData = CType(objTelnet.queServer.Dequeue(), TelnetData)
-                objTelnetData = objData
-                Dim intConnIndex As Integer = objTelnetData.ConnectionID - 10
-                If objTelnetData.Data.Length > 0 Then
-                    ' Data goes out over the radio first. The 500 ms pause comes before any
-                    ' requested disconnect, so the final data is queued before the link is
-                    ' dropped.
-                    PacketDataToSend(objTelnetData.Data, intConnIndex)
-                    Threading.Thread.Sleep(500)
-                    If objTelnetData.State = ELinkStates.Disconnect Then
-                        objConnect(intConnIndex).tncConnection.DisconnectNoWait()
-                    End If
-                Else
-                    ' An item with no data is a state change. Connected puts the telnet server
-                    ' name on the display, Disconnect drops the radio link, and other states are
-                    ' ignored.
-                    Dim displayData As DisplayData
-                    displayData.ConnectionID = objTelnetData.ConnectionID
-
-                    Select Case objTelnetData.State
-                        Case ELinkStates.Connected
-                            displayData.Callsign = objConnect(intConnIndex).objConnectedCall.Callsign
-                            displayData.TelnetServer = objTelnetData.TelnetServer
-                            displayData.StartTime = DateTime.UtcNow
-                            queMainDisplay.Enqueue(displayData)
-                        Case ELinkStates.Disconnect
+            Dim objTelnetData As TelnetData
+            ' Drains what each telnet session has sent back. The item's ConnectionID minus 10 gives
+            ' the slot index.
+            For intCnt As Integer = 0 To objConnect.Length - 1
+                If objConnect(intCnt) Is Nothing Then Continue For
+                Dim objTelnet As TelnetConnection = objConnect(intCnt).objConnectedCall.TelnetConnection
+                If objTelnet Is Nothing Then Continue For
+                While objTelnet.queServer.Count > 0
+                    Dim objData As TelnetData = CType(objTelnet.queServer.Dequeue(), TelnetData)
+                    objTelnetData = objData
+                    Dim intConnIndex As Integer = objTelnetData.ConnectionID - 10
+                    If objTelnetData.Data.Length > 0 Then
+                        ' Data goes out over the radio first. The 500 ms pause comes before any
+                        ' requested disconnect, so the final data is queued before the link is
+                        ' dropped.
+                        PacketDataToSend(objTelnetData.Data, intConnIndex)
+                        Threading.Thread.Sleep(500)
+                        If objTelnetData.State = ELinkStates.Disconnect Then
                             objConnect(intConnIndex).tncConnection.DisconnectNoWait()
-                        Case Else
-                            'Do nothing
-                    End Select
-                End If
-            End While
-        Next
-
-        ' Keepalive pass. This loop skips empty slots, and an exception on one slot
-        ' moves on to the next.
-        For intCnt As Integer = 0 To objConnect.Length - 1
-            If objConnect(intCnt) Is Nothing Then Continue For
-            Try
-                If objConnect(intCnt).isConnected AndAlso objConnect(intCnt).objConnectedCall.TelnetConnection IsNot Nothing Then
-                    ' A keepalive is sent only when the session's last channel event is over 3
-                    ' minutes old and the radio link has sent more bytes than last recorded. The
-                    ' count is then recorded, so an idle link earns no further keepalives.
-                    If objConnect(intCnt).objConnectedCall.TelnetConnection.objLastChannelEventTime.AddMinutes(3) < Now Then
-                        If objConnect(intCnt).bytesSent < objConnect(intCnt).tncConnection.bytesSent Then
-                            objConnect(intCnt).bytesSent = objConnect(intCnt).tncConnection.bytesSent
-                            objConnect(intCnt).objConnectedCall.TelnetConnection.KeepAlive()
                         End If
+                    Else
+                        ' An item with no data is a state change. Connected puts the telnet server
+                        ' name on the display, Disconnect drops the radio link, and other states are
+                        ' ignored.
+                        Dim displayData As DisplayData
+                        displayData.ConnectionID = objTelnetData.ConnectionID
 
+                        Select Case objTelnetData.State
+                            Case ELinkStates.Connected
+                                displayData.Callsign = objConnect(intConnIndex).objConnectedCall.Callsign
+                                displayData.TelnetServer = objTelnetData.TelnetServer
+                                displayData.StartTime = DateTime.UtcNow
+                                queMainDisplay.Enqueue(displayData)
+                            Case ELinkStates.Disconnect
+                                objConnect(intConnIndex).tncConnection.DisconnectNoWait()
+                            Case Else
+                                'Do nothing
+                        End Select
                     End If
-                End If
-            Catch
-                Continue For
-            End Try
-        Next
+                End While
+            Next
+
+            ' Keepalive pass. This loop skips empty slots, and an exception on one slot
+            ' moves on to the next.
+            For intCnt As Integer = 0 To objConnect.Length - 1
+                If objConnect(intCnt) Is Nothing Then Continue For
+                Try
+                    If objConnect(intCnt).isConnected AndAlso objConnect(intCnt).objConnectedCall.TelnetConnection IsNot Nothing Then
+                        ' A keepalive is sent only when the session's last channel event is over 3
+                        ' minutes old and the radio link has sent more bytes than last recorded. The
+                        ' count is then recorded, so an idle link earns no further keepalives.
+                        If objConnect(intCnt).objConnectedCall.TelnetConnection.objLastChannelEventTime.AddMinutes(3) < Now Then
+                            If objConnect(intCnt).bytesSent < objConnect(intCnt).tncConnection.bytesSent Then
+                                objConnect(intCnt).bytesSent = objConnect(intCnt).tncConnection.bytesSent
+                                objConnect(intCnt).objConnectedCall.TelnetConnection.KeepAlive()
+                            End If
+
+                        End If
+                    End If
+                Catch
+                    Continue For
+                End Try
+            Next
 
         End SyncLock
 
