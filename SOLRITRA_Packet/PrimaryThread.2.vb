@@ -129,41 +129,41 @@ Public Class PrimaryThread
     ''' </summary>
     Private Sub ProcessStats()
         SyncLock objStatsLock
-        Try
-            If stcPortProperties.Length < 1 Then Exit Sub
+            Try
+                If stcPortProperties.Length < 1 Then Exit Sub
 
-            '*** Write stats at midnight UTC
-            If stcPortProperties(0).StatSaveDate <> Format(Date.UtcNow, "yyyyMMdd") Then
-                If IO.File.Exists(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log") Then
-                    Using srOutputFile As New IO.StreamWriter(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log", True)
+                '*** Write stats at midnight UTC
+                If stcPortProperties(0).StatSaveDate <> Format(Date.UtcNow, "yyyyMMdd") Then
+                    If IO.File.Exists(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log") Then
+                        Using srOutputFile As New IO.StreamWriter(strLogDirectory + Application.ProductName + " " + stcPortProperties(0).StatSaveDate + ".log", True)
+
+                            For intCnt As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
+                                srOutputFile.Write(TimestampEx() + " Daily connects for port " + (intCnt + 1).ToString + " = " + stcPortProperties(intCnt).ConnectsDay.ToString + vbCrLf)
+                            Next
+                        End Using
+                    End If
 
                     For intCnt As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
-                        srOutputFile.Write(TimestampEx() + " Daily connects for port " + (intCnt + 1).ToString + " = " + stcPortProperties(intCnt).ConnectsDay.ToString + vbCrLf)
+                        stcPortProperties(intCnt).ConnectsDay = 0
                     Next
-                    End Using
                 End If
 
-                For intCnt As Integer = 0 To stcTNCProperties.NumberOfPorts - 1
-                    stcPortProperties(intCnt).ConnectsDay = 0
-                Next
-            End If
-
-            ' Only ports with a non-empty callsign are stamped and persisted, using a one-based
-            ' port number.
-            For cnt As Integer = 0 To stcPortProperties.Length - 1
-                If stcPortProperties(cnt).Callsign IsNot Nothing Then
-                    If stcPortProperties(cnt).Callsign <> "" Then
-                        stcPortProperties(cnt).StatSaveDate = Format(Date.UtcNow, "yyyyMMdd")
-                        objSOLRITRAPacketProperties.UpdatePortProperties(stcPortProperties(cnt), 1 + cnt)
+                ' Only ports with a non-empty callsign are stamped and persisted, using a one-based
+                ' port number.
+                For cnt As Integer = 0 To stcPortProperties.Length - 1
+                    If stcPortProperties(cnt).Callsign IsNot Nothing Then
+                        If stcPortProperties(cnt).Callsign <> "" Then
+                            stcPortProperties(cnt).StatSaveDate = Format(Date.UtcNow, "yyyyMMdd")
+                            objSOLRITRAPacketProperties.UpdatePortProperties(stcPortProperties(cnt), 1 + cnt)
+                        End If
                     End If
-                End If
-            Next
-        Catch
-            WriteException("[PrimaryThread.ProcessStats] " + Err.Description, True)
-        End Try
+                Next
+            Catch
+                WriteException("[PrimaryThread.ProcessStats] " + Err.Description, True)
+            End Try
 
-        ' Set even after an exception, so a failed save is retried an hour later.
-        dttLastStatSave = Now
+            ' Set even after an exception, so a failed save is retried an hour later.
+            dttLastStatSave = Now
         End SyncLock
     End Sub
 

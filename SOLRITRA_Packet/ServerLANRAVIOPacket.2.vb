@@ -322,64 +322,64 @@ Public Class ServerLANRAVIOPacket
 
 
         SyncLock objConnectedCallsLock
-        Try
-        For Each objCurrentConnectedCall In cllConnectedCalls
+            Try
+                For Each objCurrentConnectedCall In cllConnectedCalls
 
-            While objCurrentConnectedCall.TelnetConnection.queServer.Count > 0
+                    While objCurrentConnectedCall.TelnetConnection.queServer.Count > 0
 
-                Dim objTelnetQueueItem As Globals.TelnetData
+                        Dim objTelnetQueueItem As Globals.TelnetData
 
-                objTelnetQueueItem = objCurrentConnectedCall.TelnetConnection.queServer.Dequeue
+                        objTelnetQueueItem = objCurrentConnectedCall.TelnetConnection.queServer.Dequeue
 
-                If objTelnetQueueItem.Data.Length > 0 Then
+                        If objTelnetQueueItem.Data.Length > 0 Then
 
-                    SyncLock objConnectedCallsLock
-                        PacketDataToSend(GetStringTransparent(objTelnetQueueItem.Data), objTelnetQueueItem.ConnectionID)
-                    End SyncLock
+                            SyncLock objConnectedCallsLock
+                                PacketDataToSend(GetStringTransparent(objTelnetQueueItem.Data), objTelnetQueueItem.ConnectionID)
+                            End SyncLock
 
-                    ' The disconnect is queued after the item's data, so the last data is sent
-                    ' before the link is dropped.
-                    If objTelnetQueueItem.State = Globals.ELinkStates.Disconnect Then
-                        DisconnectPacketLink(objTelnetQueueItem.ConnectionID)
-                    End If
+                            ' The disconnect is queued after the item's data, so the last data is sent
+                            ' before the link is dropped.
+                            If objTelnetQueueItem.State = Globals.ELinkStates.Disconnect Then
+                                DisconnectPacketLink(objTelnetQueueItem.ConnectionID)
+                            End If
 
-                Else
-                    Dim objDisplayData As Globals.DisplayData
+                        Else
+                            Dim objDisplayData As Globals.DisplayData
 
-                    With objDisplayData
-                        .ConnectionID = objTelnetQueueItem.ConnectionID
-                    End With
+                            With objDisplayData
+                                .ConnectionID = objTelnetQueueItem.ConnectionID
+                            End With
 
-                    Select Case objTelnetQueueItem.State
-                        Case Globals.ELinkStates.Connected
+                            Select Case objTelnetQueueItem.State
+                                Case Globals.ELinkStates.Connected
 
-                            Dim objConnectedCall As Globals.ConnectedCall = Nothing
-                            Try
-                                objConnectedCall = cllConnectedCalls(objTelnetQueueItem.ConnectionID.ToString)
+                                    Dim objConnectedCall As Globals.ConnectedCall = Nothing
+                                    Try
+                                        objConnectedCall = cllConnectedCalls(objTelnetQueueItem.ConnectionID.ToString)
 
-                                objDisplayData.Callsign = objConnectedCall.Callsign
-                                objDisplayData.TelnetServer = objTelnetQueueItem.TelnetServer
+                                        objDisplayData.Callsign = objConnectedCall.Callsign
+                                        objDisplayData.TelnetServer = objTelnetQueueItem.TelnetServer
 
-                                objDisplayData.StartTime = DateTime.UtcNow
-                                Globals.queMainDisplay.Enqueue(objDisplayData)
+                                        objDisplayData.StartTime = DateTime.UtcNow
+                                        Globals.queMainDisplay.Enqueue(objDisplayData)
 
-                                Logs.IoTrace("", "New LANRAVIO connection From " & objConnectedCall.Callsign)
-                            Catch
-                                'Ignore - connection probably already removed
-                            End Try
+                                        Logs.IoTrace("", "New LANRAVIO connection From " & objConnectedCall.Callsign)
+                                    Catch
+                                        'Ignore - connection probably already removed
+                                    End Try
 
-                        Case Globals.ELinkStates.Disconnect
-                            DisconnectPacketLink(objTelnetQueueItem.ConnectionID)
-                    End Select
+                                Case Globals.ELinkStates.Disconnect
+                                    DisconnectPacketLink(objTelnetQueueItem.ConnectionID)
+                            End Select
 
-                End If
+                        End If
 
-            End While
+                    End While
 
-        Next objCurrentConnectedCall
-        Catch
-            Logs.WriteException("[ServerLANRAVIOPacket.TimerPollTick]  " & Err.Description, True)
-        End Try
+                Next objCurrentConnectedCall
+            Catch
+                Logs.WriteException("[ServerLANRAVIOPacket.TimerPollTick]  " & Err.Description, True)
+            End Try
         End SyncLock
 
         ProcessOutboundQueue()

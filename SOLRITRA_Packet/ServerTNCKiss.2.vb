@@ -389,86 +389,86 @@ Public Class ServerTNCKiss
 
     SyncLock objCOMLock
 
-    If blnStopPolling Then
-      Exit Sub
+      If blnStopPolling Then
+        Exit Sub
 
-    End If
-
-    Dim dd As DisplayData
-
-    ConnectionCheck()
-
-    DataCheck()
-
-    ' Are there any packet connects/data to send
-    For tmrPtr = 0 To objConnect.Length - 1
-      ' Slots for disabled ports stay Nothing, and slots without a telnet link have nothing to
-      ' forward.
-      If objConnect(tmrPtr) IsNot Nothing AndAlso Not objConnect(tmrPtr).objConnectedCall.TelnetConnection Is Nothing Then
-        Do While objConnect(tmrPtr).objConnectedCall.TelnetConnection.queServer.Count > 0
-          Dim td As TelnetData = CType(objConnect(tmrPtr).objConnectedCall.TelnetConnection.queServer.Dequeue, TelnetData)
-          ' This reverses the +10 applied when the TelnetConnection was created, turning the
-          ' telnet ID back into the objConnect slot.
-          Dim intPollPtr As Integer = CInt(td.ConnectionID - 10)
-          If td.Data.Length > 0 Then
-            PacketDataToSend(td.Data, intPollPtr)
-            ' This sleep holds the poll thread for 500 ms per chunk, which delays every other slot
-            ' and the next timer tick.
-            Threading.Thread.Sleep(500)
-            If td.State = ELinkStates.Disconnect Then
-              objConnect(intPollPtr).tncConnection.DisconnectNoWait()
-            End If
-
-          Else
-            dd.ConnectionID = td.ConnectionID
-            Select Case td.State
-              Case ELinkStates.Connected
-                dd.Callsign = objConnect(intPollPtr).objConnectedCall.Callsign
-                dd.TelnetServer = td.TelnetServer
-                dd.StartTime = Date.UtcNow
-                queMainDisplay.Enqueue(dd)
-              Case ELinkStates.Disconnect
-                objConnect(intPollPtr).tncConnection.DisconnectNoWait()
-            End Select
-          End If
-        Loop
       End If
 
-    Next
+      Dim dd As DisplayData
 
-    ' KA9Q supports a keepalive poll so as to keep the 
-    ' STX packets flowing.  You can set a keepalive time in TCP/IP
-    ' should probably do this for Packet and sz xSTX packets out
-    ' if there is nay activity
+      ConnectionCheck()
 
-    For cntConn As Integer = 0 To objConnect.Length - 1
+      DataCheck()
 
-      ' Empty slots belong to disabled ports and are skipped; later slots are still checked.
-      If objConnect(cntConn) Is Nothing Then Continue For
+      ' Are there any packet connects/data to send
+      For tmrPtr = 0 To objConnect.Length - 1
+        ' Slots for disabled ports stay Nothing, and slots without a telnet link have nothing to
+        ' forward.
+        If objConnect(tmrPtr) IsNot Nothing AndAlso Not objConnect(tmrPtr).objConnectedCall.TelnetConnection Is Nothing Then
+          Do While objConnect(tmrPtr).objConnectedCall.TelnetConnection.queServer.Count > 0
+            Dim td As TelnetData = CType(objConnect(tmrPtr).objConnectedCall.TelnetConnection.queServer.Dequeue, TelnetData)
+            ' This reverses the +10 applied when the TelnetConnection was created, turning the
+            ' telnet ID back into the objConnect slot.
+            Dim intPollPtr As Integer = CInt(td.ConnectionID - 10)
+            If td.Data.Length > 0 Then
+              PacketDataToSend(td.Data, intPollPtr)
+              ' This sleep holds the poll thread for 500 ms per chunk, which delays every other slot
+              ' and the next timer tick.
+              Threading.Thread.Sleep(500)
+              If td.State = ELinkStates.Disconnect Then
+                objConnect(intPollPtr).tncConnection.DisconnectNoWait()
+              End If
 
-      Try
-        If objConnect(cntConn).isConnected Then
-          If Not objConnect(cntConn).objConnectedCall.TelnetConnection Is Nothing Then
-            ' A keepalive is sent only when the last channel event is over 3 minutes old and the
-            ' link has sent more bytes than last recorded. For example, a stored count of 500
-            ' against 800 now records 800 and sends one keepalive.
-            If (DateTime.Compare(objConnect(cntConn).objConnectedCall.TelnetConnection.objLastChannelEventTime.AddMinutes(3), Now) < 0) Then
-              If objConnect(cntConn).bytesSent < objConnect(cntConn).tncConnection.bytesSent Then
-                objConnect(cntConn).bytesSent = objConnect(cntConn).tncConnection.bytesSent
-                objConnect(cntConn).objConnectedCall.TelnetConnection.KeepAlive()
+            Else
+              dd.ConnectionID = td.ConnectionID
+              Select Case td.State
+                Case ELinkStates.Connected
+                  dd.Callsign = objConnect(intPollPtr).objConnectedCall.Callsign
+                  dd.TelnetServer = td.TelnetServer
+                  dd.StartTime = Date.UtcNow
+                  queMainDisplay.Enqueue(dd)
+                Case ELinkStates.Disconnect
+                  objConnect(intPollPtr).tncConnection.DisconnectNoWait()
+              End Select
+            End If
+          Loop
+        End If
+
+      Next
+
+      ' KA9Q supports a keepalive poll so as to keep the 
+      ' STX packets flowing.  You can set a keepalive time in TCP/IP
+      ' should probably do this for Packet and sz xSTX packets out
+      ' if there is nay activity
+
+      For cntConn As Integer = 0 To objConnect.Length - 1
+
+        ' Empty slots belong to disabled ports and are skipped; later slots are still checked.
+        If objConnect(cntConn) Is Nothing Then Continue For
+
+        Try
+          If objConnect(cntConn).isConnected Then
+            If Not objConnect(cntConn).objConnectedCall.TelnetConnection Is Nothing Then
+              ' A keepalive is sent only when the last channel event is over 3 minutes old and the
+              ' link has sent more bytes than last recorded. For example, a stored count of 500
+              ' against 800 now records 800 and sends one keepalive.
+              If (DateTime.Compare(objConnect(cntConn).objConnectedCall.TelnetConnection.objLastChannelEventTime.AddMinutes(3), Now) < 0) Then
+                If objConnect(cntConn).bytesSent < objConnect(cntConn).tncConnection.bytesSent Then
+                  objConnect(cntConn).bytesSent = objConnect(cntConn).tncConnection.bytesSent
+                  objConnect(cntConn).objConnectedCall.TelnetConnection.KeepAlive()
+                End If
               End If
             End If
           End If
-        End If
-      Catch ex As Exception
+        Catch ex As Exception
 
-      End Try
+        End Try
 
-    Next
+      Next
 
-    ' Reached only after every queue has been drained, so the next tick starts 100 ms after this
-    ' poll finishes, not 100 ms after it started.
-    tmrPoll.Enabled = True
+      ' Reached only after every queue has been drained, so the next tick starts 100 ms after this
+      ' poll finishes, not 100 ms after it started.
+      tmrPoll.Enabled = True
 
     End SyncLock
 

@@ -683,47 +683,47 @@ Public Class ServerTimewave
             Dim objConnectedCall As Globals.ConnectedCall
 
             SyncLock objConnectedCallsLock
-            For Each objConnectedCall In cllConnectedCalls
+                For Each objConnectedCall In cllConnectedCalls
 
-                While objConnectedCall.TelnetConnection.queServer.Count > 0
+                    While objConnectedCall.TelnetConnection.queServer.Count > 0
 
-                    colData = objConnectedCall.TelnetConnection.queServer.Dequeue
+                        colData = objConnectedCall.TelnetConnection.queServer.Dequeue
 
-                    If colData.Data.Length > 0 Then
-                        ' PacketDataToSend looks up and enqueues into the call under the same lock
-                        ' as RemoveConnectedCall, so a call cannot be removed halfway through.
-                        SyncLock objConnectedCallsLock
-                            PacketDataToSend(colData.Data, colData.ConnectionID)
-                        End SyncLock
-                        ' The disconnect frame goes on the same OutboundQueue after the data
-                        ' frames, so the data is sent first.
-                        If colData.State = Globals.ELinkStates.Disconnect Then
-                            DisconnectPacketLink(colData.ConnectionID)
+                        If colData.Data.Length > 0 Then
+                            ' PacketDataToSend looks up and enqueues into the call under the same lock
+                            ' as RemoveConnectedCall, so a call cannot be removed halfway through.
+                            SyncLock objConnectedCallsLock
+                                PacketDataToSend(colData.Data, colData.ConnectionID)
+                            End SyncLock
+                            ' The disconnect frame goes on the same OutboundQueue after the data
+                            ' frames, so the data is sent first.
+                            If colData.State = Globals.ELinkStates.Disconnect Then
+                                DisconnectPacketLink(colData.ConnectionID)
+                            End If
+                        Else
+                            With tcData
+                                .ConnectionID = colData.ConnectionID
+
+                                Select Case colData.State
+                                    Case Globals.ELinkStates.Connected
+                                        Try
+
+                                            Dim objT As Globals.ConnectedCall = CType(cllConnectedCalls.Item(colData.ConnectionID.ToString), Globals.ConnectedCall)
+                                            .Callsign = objT.Callsign
+                                            .TelnetServer = colData.TelnetServer
+                                            .StartTime = DateTime.UtcNow
+                                            queMainDisplay.Enqueue(tcData)
+
+                                        Catch
+
+                                        End Try
+                                    Case Globals.ELinkStates.Disconnect
+                                        DisconnectPacketLink(colData.ConnectionID)
+                                End Select
+                            End With
                         End If
-                    Else
-                        With tcData
-                            .ConnectionID = colData.ConnectionID
-
-                            Select Case colData.State
-                                Case Globals.ELinkStates.Connected
-                                    Try
-
-                                        Dim objT As Globals.ConnectedCall = CType(cllConnectedCalls.Item(colData.ConnectionID.ToString), Globals.ConnectedCall)
-                                        .Callsign = objT.Callsign
-                                        .TelnetServer = colData.TelnetServer
-                                        .StartTime = DateTime.UtcNow
-                                        queMainDisplay.Enqueue(tcData)
-
-                                    Catch
-
-                                    End Try
-                                Case Globals.ELinkStates.Disconnect
-                                    DisconnectPacketLink(colData.ConnectionID)
-                            End Select
-                        End With
-                    End If
-                End While
-            Next objConnectedCall
+                    End While
+                Next objConnectedCall
             End SyncLock
 
             ' Process each connected link's outbound data:
