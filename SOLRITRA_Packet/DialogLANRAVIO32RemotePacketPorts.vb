@@ -67,6 +67,8 @@ Public Class DialogLANRAVIO32RemotePacketPorts
             cmbDirection.Focus()
             Exit Sub
         End If
+        ' Checked before anything is changed, so a refused callsign leaves memory, storage and
+        ' the channel registration as they were.
         If Not CheckCallsignExists(txtCallsign.Text.Trim.ToUpper) Then
             MsgBox("Error: The callsign " & txtCallsign.Text.Trim.ToUpper & " is not registered with the Winlink system.")
             txtCallsign.Focus()
@@ -134,12 +136,6 @@ Public Class DialogLANRAVIO32RemotePacketPorts
             .OnAirBaud = ("0" & txtOnAirBaud.Text.Trim)
             .Power = Double.Parse("0" & txtPwr.Text.Trim, System.Globalization.NumberStyles.AllowDecimalPoint)
 
-            ' The fields above are already assigned in memory. On an unregistered callsign they
-            ' are not written to storage.
-            If Not CheckCallsignExists(.Callsign) Then
-                MsgBox("Error: The callsign " & .Callsign & " is not registered with the Winlink system.")
-                Exit Sub
-            End If
             ' Update DB with the values for this port
             Call UpdateRemotePortProperties(stcRemotePortProperties(intPortIndex), intPortIndex + 1)
         End With
