@@ -83,8 +83,9 @@ Public Class DialogAGWPEPacket
             End If
         End If
         If Me.chkEnablePort.Checked = True Then
-            If Not WithinLimits(txtFreq.Text, 10000, 29) Then
-                MsgBox("Frequency must be numeric and above 29 MHz.")
+            ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
+            If Not WithinLimits(txtFreq.Text, 2147, 29) Then
+                MsgBox("Frequency must be numeric, from 29 to 2147 MHz.")
                 txtFreq.Focus()
                 Exit Sub
             End If

@@ -62,8 +62,9 @@ Public Class DialogLANRAVIO32Packet
             ' The last index is the "Network (L4) Connections" entry, not a radio port. Frequency,
             ' power, height, baud and direction are only checked for real ports.
             If intPortIndex <> Globals.stcTNCProperties.NumberOfPorts - 1 Then
-                If Not WithinLimits(txtFreq.Text, 10000, 1) Then
-                    MsgBox("Frequency must be numeric and above 1 MHz.")
+                ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
+                If Not WithinLimits(txtFreq.Text, 2147, 1) Then
+                    MsgBox("Frequency must be numeric, from 1 to 2147 MHz.")
                     txtFreq.Focus()
                     Exit Sub
                 End If

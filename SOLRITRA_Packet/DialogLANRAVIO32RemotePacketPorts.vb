@@ -41,8 +41,9 @@ Public Class DialogLANRAVIO32RemotePacketPorts
             txtGridSquare.Focus()
             Exit Sub
         End If
-        If Not WithinLimits(txtFreq.Text, 10000, 1) Then
-            MsgBox("Frequency must be numeric and above 1 MHz.")
+        ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
+        If Not WithinLimits(txtFreq.Text, 2147, 1) Then
+            MsgBox("Frequency must be numeric, from 1 to 2147 MHz.")
             txtFreq.Focus()
             Exit Sub
         End If

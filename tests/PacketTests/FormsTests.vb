@@ -70,23 +70,55 @@ Public Class FormsTests
                 dlgSite.rdoDirect.Checked = True
                 dlgSite.txtPassword.Text = "wrong"
                 ' Every message box the refusal brings is answered, then the dialog is cancelled.
-                Dim lstBefore As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
-                Dim intMessages As Integer
-                Using tmrAnswer As New Timer With {.Interval = 100}
-                    AddHandler tmrAnswer.Tick, Sub()
-                                                   For Each frmBox As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not lstBefore.Contains(f)).ToList()
-                                                       intMessages += 1
-                                                       frmBox.Close()
-                                                   Next
-                                               End Sub
-                    tmrAnswer.Start()
-                    dlgSite.btnUpdate.PerformClick()
-                End Using
-                Assert.True(intMessages > 0)
+                Assert.True(ClickAnsweringMessages(dlgSite.btnUpdate) > 0)
                 Assert.True(dlgSite.Visible)
                 dlgSite.btnClose.PerformClick()
             End Using
             Assert.Equal("secret", stcSiteProperties.Password)
+        Finally
+            objSetup.Dispose()
+        End Try
+    End Sub
+
+    ' Clicks the button and answers every message box that the click brings; gives their count.
+    Private Shared Function ClickAnsweringMessages(btnClick As Button) As Integer
+        Dim lstBefore As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim intMessages As Integer
+        Using tmrAnswer As New Timer With {.Interval = 100}
+            AddHandler tmrAnswer.Tick, Sub()
+                                           For Each frmBox As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso Not lstBefore.Contains(f)).ToList()
+                                               intMessages += 1
+                                               frmBox.Close()
+                                           Next
+                                       End Sub
+            tmrAnswer.Start()
+            btnClick.PerformClick()
+        End Using
+        Return intMessages
+    End Function
+
+    ' The Direct TNC dialog refuses a frequency that the port's Integer of hertz cannot hold, and
+    ' the stored port stays as it was.
+    <Fact>
+    Public Sub DirectTncDialogRefusesAFrequencyPastTheStoredRange()
+        Dim objSetup As New ChannelTests
+        Try
+            Dim strAps As String = Path.Combine(objSetup.strDirectory, "ExampleKiss.aps")
+            File.WriteAllText(strAps, "; stand-in TNC settings")
+            objINIFile.WriteString("TNC Properties", "TNC Type", "KISS TNC")
+            objINIFile.WriteString("TNC Properties", "Serial Port", "TCP")
+            objINIFile.WriteString("TNC Properties", "TNC Config File", strAps)
+            objINIFile.WriteString("Port 1 Properties", "Callsign", "N0GW-10")
+            objINIFile.WriteInteger("Port 1 Properties", "Frequency", 145050000)
+            objSetup.LoadSettings()
+            Using dlgDirect As New DialogDirectPacket
+                dlgDirect.Show()
+                dlgDirect.txtFreq.Text = "2200"
+                Assert.Equal(1, ClickAnsweringMessages(dlgDirect.btnUpdate))
+                Assert.True(dlgDirect.btnUpdate.Enabled)
+                dlgDirect.Close()
+            End Using
+            Assert.Equal(145050000, objINIFile.GetInteger("Port 1 Properties", "Frequency", 0))
         Finally
             objSetup.Dispose()
         End Try
