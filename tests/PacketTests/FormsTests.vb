@@ -10,7 +10,6 @@ Public Class FormsTests
         Dim strFolder As String = Path.Combine(Path.GetTempPath(), "solritra-first-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(strFolder)
         objINIFile = New INIFile(Path.Combine(strFolder, "SOLRITRA Packet.ini"))
-        Dim blnHadLogs As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Logs"))
         Dim blnHadData As Boolean = Directory.Exists(Path.Combine(Application.StartupPath, "Data"))
         Dim strSupport As String = Path.Combine(Application.StartupPath, "SOLRITRA Packet Support.zip")
         Using objZip As New Ionic.Zip.ZipFile
@@ -35,11 +34,11 @@ Public Class FormsTests
             Assert.True(thrUI.Join(30000))
         Finally
             ' The program's exit leaves these for the next run of the process; later tests start afresh.
+            ' Logs stays: the terminal's tests, which may run meanwhile, keep their log there too.
             objMain = Nothing
             blnShuttingDown = False
             File.Delete(strSupport)
             File.Delete(Path.Combine(Application.StartupPath, "Data", "SupportTest.aps"))
-            If Not blnHadLogs Then Directory.Delete(Path.Combine(Application.StartupPath, "Logs"), True)
             If Not blnHadData Then Directory.Delete(Path.Combine(Application.StartupPath, "Data"), True)
         End Try
     End Sub

@@ -46,7 +46,8 @@ Friend Module TerminalUi
         Return frmMain
     End Function
 
-    ' Closes the window and removes the files it made beside the test host.
+    ' Closes the window and removes its settings and log. The Logs folder beside the test host stays:
+    ' the gateway's tests, which may run meanwhile, use it too.
     Public Sub CloseTerminal(Optional ByVal objListener As TcpListener = Nothing)
         For Each frmMain As Main In Application.OpenForms.OfType(Of Main)().ToList()
             frmMain.Close()
@@ -56,7 +57,6 @@ Friend Module TerminalUi
         File.Delete(strIniPath)
         Dim strLog As String = Globals.strLog.Replace("\"c, Path.DirectorySeparatorChar)
         File.Delete(strLog)
-        If Directory.GetFileSystemEntries(Path.GetDirectoryName(strLog)).Length = 0 Then Directory.Delete(Path.GetDirectoryName(strLog))
     End Sub
 
     ' A key pressed in the box, through the window's own KeyPress handler.
