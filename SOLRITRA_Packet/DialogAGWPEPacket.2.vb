@@ -83,9 +83,8 @@ Public Class DialogAGWPEPacket
             End If
         End If
         If Me.chkEnablePort.Checked = True Then
-            ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
-            If Not WithinLimits(txtFreq.Text, 2147, 29) Then
-                MsgBox("Frequency must be numeric, from 29 to 2147 MHz.")
+            If Not WithinLimits(txtFreq.Text, intMaxFrequencyMHz, 29) Then
+                MsgBox("Frequency must be numeric, from 29 to " & intMaxFrequencyMHz & " MHz.")
                 txtFreq.Focus()
                 Exit Sub
             End If

@@ -173,10 +173,9 @@ Public Class DialogAGWPEPacket
         End If
 
         If chkEnablePort.Checked Then
-            ' Limits are in MHz as typed: "145.05" passes, and "28.5" fails the 29 floor. The
-            ' frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
-            If Not WithinLimits(txtFreq.Text, 2147, 29) Then
-                MsgBox("Frequency must be numeric, from 29 to 2147 MHz.")
+            ' Limits are in MHz as typed: "145.05" passes, and "28.5" fails the 29 floor.
+            If Not WithinLimits(txtFreq.Text, intMaxFrequencyMHz, 29) Then
+                MsgBox("Frequency must be numeric, from 29 to " & intMaxFrequencyMHz & " MHz.")
                 txtFreq.Focus()
                 Exit Sub
             End If

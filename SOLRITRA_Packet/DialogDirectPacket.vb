@@ -269,9 +269,9 @@ Public Class DialogDirectPacket
 
             If chkEnablePort.Checked Then
 
-                'Check for frequency entry, kept in hertz in an Integer, which holds up to 2147 MHz
-                If Not WithinLimits(txtFreq.Text, 2147, 29) Then 'In MHz
-                    MsgBox("Frequency must be numeric, from 29 to 2147 MHz.")
+                'Check for frequency entry
+                If Not WithinLimits(txtFreq.Text, intMaxFrequencyMHz, 29) Then 'In MHz
+                    MsgBox("Frequency must be numeric, from 29 to " & intMaxFrequencyMHz & " MHz.")
                     txtFreq.Focus()
                     Exit Sub
                 End If

@@ -62,9 +62,8 @@ Public Class DialogLANRAVIO32Packet
             ' The last index is the "Network (L4) Connections" entry, not a radio port. Frequency,
             ' power, height, baud and direction are only checked for real ports.
             If intPortIndex <> Globals.stcTNCProperties.NumberOfPorts - 1 Then
-                ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
-                If Not WithinLimits(txtFreq.Text, 2147, 1) Then
-                    MsgBox("Frequency must be numeric, from 1 to 2147 MHz.")
+                If Not WithinLimits(txtFreq.Text, intMaxFrequencyMHz, 1) Then
+                    MsgBox("Frequency must be numeric, from 1 to " & intMaxFrequencyMHz & " MHz.")
                     txtFreq.Focus()
                     Exit Sub
                 End If

@@ -41,9 +41,8 @@ Public Class DialogLANRAVIO32RemotePacketPorts
             txtGridSquare.Focus()
             Exit Sub
         End If
-        ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
-        If Not WithinLimits(txtFreq.Text, 2147, 1) Then
-            MsgBox("Frequency must be numeric, from 1 to 2147 MHz.")
+        If Not WithinLimits(txtFreq.Text, intMaxFrequencyMHz, 1) Then
+            MsgBox("Frequency must be numeric, from 1 to " & intMaxFrequencyMHz & " MHz.")
             txtFreq.Focus()
             Exit Sub
         End If

@@ -114,6 +114,8 @@ Public Module Globals
 
     Public dttLastVersionPost As Date = Now.AddDays(-2)
 
+    Public Const intMaxFrequencyMHz As Integer = Integer.MaxValue \ 1000000 'Frequencies are kept in Hz in an Integer, so up to 2147 MHz
+
     Public Structure ChannelRecord
         Public Callsign As String
         Public Gridsquare As String
@@ -214,7 +216,7 @@ Public Module Globals
         'General port parameters
         Public PortEnabled As Boolean
         Public Callsign As String
-        Public Frequency As Integer     'Frequency in kHz
+        Public Frequency As Integer     'Frequency in Hz
 
         'Modem/radio setup
         Public Power As Integer

@@ -83,8 +83,7 @@ Public Class VaraFMSetup
             txtAntHgt.Focus()
             Exit Sub
         End If
-        ' The frequency is kept in hertz in an Integer, which holds up to 2147 MHz.
-        If Not Double.TryParse("0" & txtFreq.Text.Trim, Globalization.NumberStyles.AllowDecimalPoint, Globalization.NumberFormatInfo.CurrentInfo, dblCheck) OrElse dblCheck > 2147 Then
+        If Not Double.TryParse("0" & txtFreq.Text.Trim, Globalization.NumberStyles.AllowDecimalPoint, Globalization.NumberFormatInfo.CurrentInfo, dblCheck) OrElse dblCheck > intMaxFrequencyMHz Then
             MsgBox("Invalid value specified for frequency")
             txtFreq.Focus()
             Exit Sub
